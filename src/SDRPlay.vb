@@ -1,0 +1,329 @@
+Imports System.Runtime.InteropServices
+Imports SDRPlayTest.RSS
+
+
+''' <summary>
+''' Wraps the SDRplay mir_sdr API through P/Invoke. Calls return a mir_sdr_ErrT code, which is
+''' checked against mir_sdr_Success.
+''' </summary>
+Public Class SDRPlay
+    <DllImport("mir_sdr_api.dll", EntryPoint:="mir_sdr_SetParam", CharSet:=CharSet.Auto, SetLastError:=True)>
+    Public Shared Function mir_sdr_SetParam(ParameterId As Integer, value As Integer) As mir_sdr_ErrT
+    End Function
+
+    ''' <summary>
+    ''' Gain reduction is in dB and both rates are in MHz. samplesPerPacket is written back by the
+    ''' API.
+    ''' </summary>
+    <DllImport("mir_sdr_api.dll", EntryPoint:="mir_sdr_Init", CharSet:=CharSet.Auto, SetLastError:=True)>
+    Public Shared Function mir_sdr_Init(gRdB As Integer, fsMHz As Double, rfMHz As Double, bwType As mir_sdr_Bw_MHzT, ifType As mir_sdr_If_kHzT, ByRef samplesPerPacket As Integer) As mir_sdr_ErrT
+    End Function
+
+    <DllImport("mir_sdr_api.dll", EntryPoint:="mir_sdr_SetDcMode", CharSet:=CharSet.Auto, SetLastError:=True)>
+    Public Shared Function mir_sdr_SetDcMode(dcCal As DCOffsetCorrectionMode, speedup As EnableDisable) As mir_sdr_ErrT
+    End Function
+
+    <DllImport("mir_sdr_api.dll", EntryPoint:="mir_sdr_SetDcTrackTime", CharSet:=CharSet.Auto, SetLastError:=True)>
+    Public Shared Function mir_sdr_SetDcTrackTime(trackTime As Integer) As mir_sdr_ErrT
+    End Function
+
+    <DllImport("mir_sdr_api.dll", EntryPoint:="mir_sdr_ReadPacket", CharSet:=CharSet.Auto, SetLastError:=True)>
+    Public Shared Function mir_sdr_ReadPacket(xi() As Short, xq() As Short, ByRef firstSampleNum As UInteger, ByRef grChanged As Integer, ByRef rfChanged As Integer, ByRef fsChanged As Integer) As mir_sdr_ErrT
+    End Function
+
+    <DllImport("mir_sdr_api.dll", EntryPoint:="mir_sdr_Uninit", CharSet:=CharSet.Auto, SetLastError:=True)>
+    Public Shared Function mir_sdr_Uninit() As mir_sdr_ErrT
+    End Function
+
+    <DllImport("mir_sdr_api.dll", EntryPoint:="mir_sdr_SetGr", CharSet:=CharSet.Auto, SetLastError:=True)>
+    Public Shared Function mir_sdr_SetGr(gRdb As Integer, [abs] As GRRelAbs, syncUpdate As GRUpdate) As mir_sdr_ErrT
+    End Function
+
+    Public frequency As Double
+    Public rfBW As mir_sdr_Bw_MHzT
+    Public SampleRate As Double
+    ''' <summary>
+    ''' Zero-IF is the IF mode passed to Init unless changed before construction.
+    ''' </summary>
+    Public ifBW As mir_sdr_If_kHzT = mir_sdr_If_kHzT.mir_sdr_IF_Zero
+    Public N As Integer
+    Private N2 As Integer
+    Public Enum DataSinkType
+        None
+        File
+        RSS
+        SPS
+        FITS
+    End Enum
+    ''' <summary>
+    ''' Members are passed as their integer values, so the order must stay disable 0, enable 1,
+    ''' reset 2.
+    ''' </summary>
+    Public Enum EnableDisable
+        disable
+        enable
+        reset
+    End Enum
+    Public Enum GainMapSettings
+        defaultset
+        newset
+    End Enum
+    Public Enum GRRelAbs
+        relative
+        absolute
+    End Enum
+    Public Enum GRUpdate
+        immediate
+        synchronous
+    End Enum
+    ''' <summary>
+    ''' Passed to mir_sdr_SetDcMode by position, so reordering members changes the mode sent.
+    ''' </summary>
+    Public Enum DCOffsetCorrectionMode
+        staticmode
+        periodic6ms
+        periodic12ms
+        periodic24ms
+        oneshot
+        continuous
+    End Enum
+    Public Enum mode
+        streaming
+        integrating
+    End Enum
+    ''' <summary>
+    ''' These values mirror the API's return codes and must keep their numbers.
+    ''' </summary>
+    Public Enum mir_sdr_ErrT
+        mir_sdr_Success = 0   ' Success
+        mir_sdr_Fail = 1  ' Fail 
+        mir_sdr_InvalidParam = 2  ' Invalid parameter 
+        mir_sdr_OutOfRange = 3  ' Out of range 
+        mir_sdr_GainUpdateError = 4 ' Gain update error 
+        mir_sdr_RfUpdateError = 5 ' RF update error 
+        mir_sdr_FsUpdateError = 6 ' FS update error 
+        mir_sdr_HwError = 7  ' Hardware error 
+        mir_sdr_AliasingError = 8 ' Aliasing error 
+        mir_sdr_AlreadyInitialised = 9 ' Functionality already initialised 
+        mir_sdr_NotInitialised = 10 ' Functionality not yet initialised 
+    End Enum
+    Public Enum mir_sdr_If_kHzT
+        mir_sdr_IF_Zero = 0
+        mir_sdr_IF_0_450 = 450
+        mir_sdr_IF_1_620 = 1620
+        mir_sdr_IF_2_048 = 2048
+    End Enum
+    ''' <summary>
+    ''' Values are in kHz, so 1536 means 1.536 MHz.
+    ''' </summary>
+    Public Enum mir_sdr_Bw_MHzT
+        mir_sdr_BW_0_200 = 200
+        mir_sdr_BW_0_300 = 300
+        mir_sdr_BW_0_600 = 600
+        mir_sdr_BW_1_536 = 1536
+        mir_sdr_BW_5_000 = 5000
+        mir_sdr_BW_6_000 = 6000
+        mir_sdr_BW_7_000 = 7000
+        mir_sdr_BW_8_000 = 8000
+    End Enum
+
+    Public Enum mir_sdr_JavaReqT
+        mir_sdr_GetFd = 0
+        mir_sdr_FreeFd
+        mir_sdr_DevNotFound
+        mir_sdr_DevRemoved
+    End Enum
+
+    Public Enum mir_sdr_TransferModeT
+        mir_sdr_ISOCH = 0
+        mir_sdr_BULK
+    End Enum
+
+    Public r As mir_sdr_ErrT
+    Public recordindexstart As Integer
+    Public recordindexend As Integer
+    Public k As Integer = 1
+    Public samplesperpacket As Integer
+    Public datasink As DataSinkType
+    ''' <summary>
+    ''' Releases the API state when called.
+    ''' </summary>
+    Public Sub Finalize()
+        mir_sdr_Uninit()
+        MyBase.Finalize()
+    End Sub
+
+    Public Delegate Sub changecontroltextdelegate(text As String)
+
+    Public Sub New(frequencyin As Double, bw As mir_sdr_Bw_MHzT, samplerateval As Double, framesize As Integer, Optional scb As changecontroltextdelegate = Nothing)
+        frequency = frequencyin
+        rfBW = bw
+        SampleRate = samplerateval
+        statuscallback = scb
+        ' Clears any session left open, so Init does not return mir_sdr_AlreadyInitialised.
+        mir_sdr_Uninit()
+        N = framesize
+        ' Twice the frame size, so 1024 gives 2048.
+        N2 = N << 1
+        SampleRate = samplerateval
+        ' Frequencies are held in Hz and divided by MHz for the API, so 1420400000 Hz becomes
+        ' 1420.4. This first Init only checks that the device opens.
+        r = mir_sdr_Init(GainReduction, SampleRate / MHz, frequency / MHz, bw, ifBW, samplesperpacket)
+
+        If r <> mir_sdr_ErrT.mir_sdr_Success Then
+            Throw New ArgumentException(sprintf("SDRPlay.constructor - Failed to open SDRplay RSP device, %s.", r.ToString()))
+        End If
+        mir_sdr_Uninit()
+
+        ' Set the GainMap to the 'new' setting, to avoid any jumps in gain caused by using the 'legacy' mode
+        GainMap = GainMapSettings.newset
+
+        ' Now LNA + GR settings are done differently, so set the LNA and GR separately now.
+        LNA = EnableDisable.disable
+        ' Re-initialised after GainMap and LNA are set, and GainMap must come first because the
+        ' LNA setter throws unless it is newset. samplesperpacket is taken from this call.
+        r = mir_sdr_Init(GainReduction, SampleRate / MHz, frequency / MHz, bw, ifBW, samplesperpacket)
+        If r <> mir_sdr_ErrT.mir_sdr_Success Then
+            Throw New ArgumentException("SDRPlay.run - Failed to open SDRplay RSP device.")
+        End If
+        mir_sdr_SetDcMode(DCOffsetCorrectionMode.oneshot, EnableDisable.disable)
+        mir_sdr_SetDcTrackTime(63)
+    End Sub
+    Public Offset As Double = 0.1
+    Public RSSScale As Double = 1
+    Private Const c As ColorRes = ColorRes.twelvebit
+    Public TrigThreshold As Single = 0
+    Public backgroundaveragecount As Integer = 10
+    Private spec As SpectralProcessing
+    Private windowflag As Boolean
+    Public StreamingDuration As Long = 40000
+    Public circbufTriggerFlag As Boolean = False
+    Public LogScale As Boolean = False
+    ''' <summary>
+    ''' These are unit divisors. MHz converts the Hz fields for mir_sdr_Init.
+    ''' </summary>
+    Private Shared percent As Double = 100.0
+    Private Shared MHz As Double = 1000000.0
+    Public statuscallback As changecontroltextdelegate
+    Public dcc As EnableDisable = EnableDisable.disable
+    Public Property DCCorrection As EnableDisable
+        Get
+            Return dcc
+        End Get
+        Set(acMode As EnableDisable)
+            ' Values outside the three members are ignored. Reset leaves dcc unchanged, so the
+            ' getter still reports the last enable or disable.
+            Select Case acMode
+                Case EnableDisable.enable, EnableDisable.disable
+                    dcc = acMode
+                    r = mir_sdr_SetParam(102, acMode)  ' DC offset correction
+                    If r <> mir_sdr_ErrT.mir_sdr_Success Then
+                        Throw New ArgumentException(sprintf("%s.%s - error %s", Me.GetType().Name, "DCCorrection", r.ToString()))
+                    End If
+                Case EnableDisable.reset
+                    r = mir_sdr_SetParam(104, 0)   ' reset estimated DC offsets
+                    If r <> mir_sdr_ErrT.mir_sdr_Success Then
+                        Throw New ArgumentException(sprintf("%s.%s - error %s", Me.GetType().Name, "DCCorrection", r.ToString()))
+                    End If
+            End Select
+        End Set
+    End Property
+
+    Public iqc As EnableDisable = EnableDisable.disable
+    Public Property IQCorrection As EnableDisable
+        Get
+            Return iqc
+        End Get
+        Set(acMode As EnableDisable)
+            Select Case acMode
+                Case EnableDisable.enable, EnableDisable.disable
+                    iqc = acMode
+                    r = mir_sdr_SetParam(105, acMode)  ' IQ image correction
+                    If r <> mir_sdr_ErrT.mir_sdr_Success Then
+                        Throw New ArgumentException(sprintf("%s.%s - error %s", Me.GetType().Name, "IQCorrection", r.ToString()))
+                    End If
+                ' Reset leaves iqc unchanged, so the getter keeps the last enable or disable.
+                Case EnableDisable.reset
+                    ' Will automatically reset at next update if IQ image correction is enabled   
+                    r = mir_sdr_SetParam(106, 0)    ' IQ image correction
+                    If r <> mir_sdr_ErrT.mir_sdr_Success Then
+                        Throw New ArgumentException(sprintf("%s.%s - error %s", Me.GetType().Name, "IQCorrection", r.ToString()))
+                    End If
+            End Select
+        End Set
+    End Property
+
+    Private gm As GainMapSettings = GainMapSettings.defaultset
+    Public Property GainMap As GainMapSettings
+        Get
+            Return gm
+        End Get
+        Set(gms As GainMapSettings)
+            gm = gms
+            r = mir_sdr_SetParam(201, gms)   ' GainMap
+            If r <> mir_sdr_ErrT.mir_sdr_Success Then
+                Throw New ArgumentException(sprintf("%s.%s - error %s", Me.GetType().Name, "GainMap", r.ToString()))
+            End If
+        End Set
+    End Property
+
+    Private lnavar As EnableDisable
+    Public Property LNA As EnableDisable
+        Get
+            Return lnavar
+        End Get
+        Set(el As EnableDisable)
+            ' Throws without touching the device when GainMap is not newset.
+            If Me.gm = GainMapSettings.newset Then  ' LNA setting introduced at start of usage of the 'new' gain map settings, so only change when in this mode
+                lnavar = el
+                r = mir_sdr_SetParam(202, el)    ' LNA
+                If r <> mir_sdr_ErrT.mir_sdr_Success Then
+                    Throw New ArgumentException(sprintf("%s.%s - error %s", Me.GetType().Name, "LNA", r.ToString()))
+                End If
+            Else
+                Throw New ArgumentException(sprintf("%s.%s - GainMap must be set to 'new'.", Me.GetType().Name, "LNA"))
+            End If
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' 40 dB is the gain reduction passed to Init unless set first.
+    ''' </summary>
+    Private gr As Integer = 40
+    Public Property GainReduction As Integer
+        Get
+            Return gr
+        End Get
+        Set(v As Integer)
+            ' Sent as absolute with immediate update, so v replaces the current reduction rather
+            ' than adding to it.
+            mir_sdr_SetGr(v, GRRelAbs.absolute, GRUpdate.immediate)
+            gr = v
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Converts the kHz enum value to Hz, so mir_sdr_BW_1_536 gives 1536000.
+    ''' </summary>
+    Public Shared Function bandwidth(x As mir_sdr_Bw_MHzT) As Double
+        Return x * 1000.0
+    End Function
+
+    Public Property winflag As Boolean
+        Get
+            ' Once spec exists its flag wins. The field holds the value until then, and the setter
+            ' pushes it across.
+            If Not spec Is Nothing Then
+                Return spec.WindowFlag
+            End If
+            Return windowflag
+        End Get
+        Set(v As Boolean)
+            windowflag = v
+            If Not spec Is Nothing Then
+                spec.WindowFlag = windowflag
+            End If
+        End Set
+    End Property
+
+End Class
