@@ -326,4 +326,220 @@ Public Class SDRPlay
         End Set
     End Property
 
+    ''' <summary>
+    ''' The loopback port on which Integrating serves the viewer.
+    ''' </summary>
+    Public Const RSSPort As Integer = 8888
+    ''' <summary>
+    ''' Spectra in flight in SpectralProcessing; run hands back the one from this many calls
+    ''' earlier.
+    ''' </summary>
+    Private Const threads As Integer = 4
+    Private xi(), xq(), iq() As Short
+    Private packetpos As Integer
+
+    ''' <summary>
+    ''' Fills data with 16-bit I,Q pairs from the device's packets; samples left over in a packet
+    ''' start the next call.
+    ''' </summary>
+    Private Sub ReadSamples(data() As Byte)
+        Dim count As Integer = data.Length >> 2, s As Integer = 0, m As Integer
+        Dim firstSampleNum As UInteger, grChanged As Integer, rfChanged As Integer, fsChanged As Integer
+        If xi Is Nothing OrElse xi.Length <> samplesperpacket Then
+            ReDim xi(samplesperpacket - 1), xq(samplesperpacket - 1)
+            packetpos = samplesperpacket
+        End If
+        If iq Is Nothing OrElse iq.Length <> 2 * count Then ReDim iq(2 * count - 1)
+        While s < count
+            If packetpos = samplesperpacket Then
+                mir_sdr_ReadPacket(xi, xq, firstSampleNum, grChanged, rfChanged, fsChanged)
+                packetpos = 0
+            End If
+            m = Math.Min(samplesperpacket - packetpos, count - s)
+            For j As Integer = 0 To m - 1
+                iq(2 * s) = xi(packetpos) : iq(2 * s + 1) = xq(packetpos)
+                s += 1 : packetpos += 1
+            Next
+        End While
+        Buffer.BlockCopy(iq, 0, data, 0, data.Length)
+    End Sub
+
+    ''' <summary>
+    ''' Sets recordindexstart and recordindexend to the frame bins, in frequency order, that
+    ''' cover f1 to f2: bin i lies at frequency - SampleRate / 2 + i * SampleRate / N.
+    ''' </summary>
+    Private Sub SetRecordIndices(f1 As Double, f2 As Double)
+        Dim f0 As Double = frequency - SampleRate / 2, df As Double = SampleRate / N
+        recordindexstart = Math.Max(0, CInt((f1 - f0) / df))
+        recordindexend = Math.Min(N - 1, CInt((f2 - f0) / df))
+    End Sub
+
+    ''' <summary>
+    ''' Puts a power spectrum of N bins in frequency order and keeps the recorded bins, in dB with
+    ''' LogScale.
+    ''' </summary>
+    Private Sub KeepBins(power() As Double, kept() As Double)
+        For i As Integer = 0 To kept.Length - 1
+            kept(i) = power((recordindexstart + i + N \ 2) Mod N)
+            If LogScale Then kept(i) = RSSBase.dB(kept(i))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The frequency in the middle of the recorded bins.
+    ''' </summary>
+    Private Function RecordCentre() As Double
+        Return frequency + ((recordindexstart + recordindexend) / 2 - N \ 2) * SampleRate / N
+    End Function
+
+    ''' <summary>
+    ''' A writer of the recorded bins, with their centre frequency and span.
+    ''' </summary>
+    Private Function NewWriter(rows As Integer, circular As Boolean) As SPSWriter
+        Dim w As New SPSWriter(rows, recordindexend - recordindexstart + 1, circular, c)
+        w.freqcent = RecordCentre()
+        w.freqspan = (recordindexend - recordindexstart) * SampleRate / N
+        w.dateobs = Now
+        Return w
+    End Function
+
+    Private Sub ShowStatus(text As String)
+        If statuscallback IsNot Nothing Then statuscallback(text)
+    End Sub
+
+    ''' <summary>
+    ''' Records until stopflag is set: with SPS each frame becomes one spectrum and every
+    ''' StreamingDuration spectra one file; with File the raw I/Q samples go to a new file every
+    ''' StreamingDuration frames.
+    ''' </summary>
+    Public Sub Streaming(ByRef stopflag As Boolean, f1 As Double, f2 As Double, sinktype As DataSinkType, status As ToolStripStatusLabel, path As String)
+        Dim data(threads - 1)() As Byte, result() As Double = Nothing
+        Dim writer As SPSWriter = Nothing, rows As Long = 0, fid As IO.FileStream = Nothing
+        Dim frames As Long = 0, spectra As Long = 0, files As Integer = 0, ticks As Integer = Environment.TickCount
+        datasink = sinktype
+        SetRecordIndices(f1, f2)
+        Dim kept(recordindexend - recordindexstart) As Double
+        For j As Integer = 0 To threads - 1 : ReDim data(j)(4 * N - 1) : Next
+        If sinktype = DataSinkType.SPS Then
+            spec = New SpectralProcessing(N, threads, N / SampleRate, 1, 4)
+            spec.WindowFlag = windowflag
+            writer = NewWriter(StreamingDuration, False)
+        End If
+        Do Until stopflag
+            Dim frame() As Byte = data(frames Mod threads)
+            ReadSamples(frame)
+            frames += 1
+            If sinktype = DataSinkType.File Then
+                If fid Is Nothing Then fid = New IO.FileStream(My.Computer.FileSystem.CombinePath(path, Date.UtcNow.ToString(RSSBase.fileformat & "fff") & ".iq"), IO.FileMode.Create)
+                fid.Write(frame, 0, frame.Length)
+                If frames Mod StreamingDuration = 0 Then fid.Close() : fid = Nothing : files += 1
+            Else
+                result = spec.run(frame, If(result, New Double(N - 1) {}))
+                If result IsNot Nothing Then
+                    KeepBins(result, kept)
+                    writer.spectrum(Offset, RSSScale) = kept
+                    spectra += 1 : rows += 1
+                    If writer.isfull Then
+                        writer.dateend = Now
+                        writer.export(Nothing, path)
+                        files += 1 : rows = 0
+                        writer = NewWriter(StreamingDuration, False)
+                    End If
+                End If
+            End If
+            If Environment.TickCount - ticks > 100 Then
+                status.Text = sprintf("Streaming ... %d frames, %d spectra, %d files written.", frames, spectra, files)
+                Application.DoEvents()
+                ticks = Environment.TickCount
+            End If
+        Loop
+        If fid IsNot Nothing Then fid.Close() : files += 1
+        If rows > 0 Then
+            writer.dateend = Now
+            writer.export(Nothing, path)
+            files += 1
+        End If
+        If spec IsNot Nothing Then spec.close()
+        mir_sdr_Uninit()
+        status.Text = sprintf("Streaming stopped: %d frames, %d spectra, %d files written.", frames, spectra, files)
+    End Sub
+
+    ''' <summary>
+    ''' Integrates spectra of inttime seconds until stopflag is set, and sends them to the viewer
+    ''' (RSS), a circular SPSWriter exported at each trigger and at the end (SPS), or a file
+    ''' (File).
+    ''' </summary>
+    Public Sub Integrating(inttime As Double, f1 As Double, f2 As Double, ByRef stopflag As Boolean, pfb As Boolean, bgs As Boolean, recordtime As Double, sinktype As DataSinkType, path As String, tapspath As String)
+        k = If(pfb, 4, 1)
+        Dim frames As Integer = Math.Max(1, CInt(inttime * SampleRate / N)) + k - 1
+        Dim data(threads - 1)() As Byte, result() As Double = Nothing
+        Dim server As RSSServer = Nothing, writer As SPSWriter = Nothing, fid As IO.BinaryWriter = Nothing
+        Dim spectra As Long = 0, files As Integer = 0, bgn As Integer = 0
+        datasink = sinktype
+        SetRecordIndices(f1, f2)
+        Dim kept(recordindexend - recordindexstart) As Double, background(recordindexend - recordindexstart) As Double
+        For j As Integer = 0 To threads - 1 : ReDim data(j)(4 * N * frames - 1) : Next
+        spec = New SpectralProcessing(N, threads, inttime, k, 4, tapspath)
+        spec.WindowFlag = windowflag
+        Try
+            Select Case sinktype
+                Case DataSinkType.RSS
+                    server = New RSSServer(RSSPort, kept.Length, SampleRate / N, RecordCentre(), 0, ReceiverType.RTLDongle, c)
+                    ShowStatus(sprintf("Waiting for the viewer on port %d ...", RSSPort))
+                    server.WaitForConnection(stopflag)
+                Case DataSinkType.SPS
+                    writer = NewWriter(Math.Max(1, StreamingDuration \ frames), True)
+                Case DataSinkType.File
+                    fid = New IO.BinaryWriter(New IO.FileStream(My.Computer.FileSystem.CombinePath(path, Date.UtcNow.ToString(RSSBase.fileformat) & ".spc"), IO.FileMode.Create))
+            End Select
+            Do Until stopflag
+                Dim block() As Byte = data(spectra Mod threads)
+                ReadSamples(block)
+                result = spec.run(block, If(result, New Double(N - 1) {}))
+                If result IsNot Nothing Then
+                    KeepBins(result, kept)
+                    If bgs AndAlso bgn < backgroundaveragecount Then
+                        For i As Integer = 0 To kept.Length - 1 : background(i) += kept(i) / backgroundaveragecount : Next
+                        bgn += 1
+                    ElseIf bgs Then
+                        For i As Integer = 0 To kept.Length - 1 : kept(i) -= background(i) : Next
+                    End If
+                    Select Case sinktype
+                        Case DataSinkType.RSS
+                            server.spectrum(Offset, RSSScale) = kept
+                        Case DataSinkType.SPS
+                            writer.spectrum(Offset, RSSScale) = kept
+                        Case DataSinkType.File
+                            For Each v As Double In kept : fid.Write(v) : Next
+                    End Select
+                End If
+                spectra += 1
+                If circbufTriggerFlag AndAlso writer IsNot Nothing Then
+                    ExportCircular(writer, frames, path)
+                    files += 1
+                    circbufTriggerFlag = False
+                End If
+                ShowStatus(sprintf("Integrating ... %d spectra, %d files written.", spectra, files))
+                Application.DoEvents()
+            Loop
+            If writer IsNot Nothing Then ExportCircular(writer, frames, path) : files += 1
+        Finally
+            If server IsNot Nothing Then server.stopall()
+            If fid IsNot Nothing Then fid.Close() : files += 1
+            spec.close()
+            mir_sdr_Uninit()
+        End Try
+        ShowStatus(sprintf("Integration stopped: %d spectra, %d files written.", spectra, files))
+    End Sub
+
+    ''' <summary>
+    ''' Exports a circular writer, oldest to newest; its rows reach back one spectrum of frames
+    ''' frames each.
+    ''' </summary>
+    Private Sub ExportCircular(writer As SPSWriter, frames As Integer, path As String)
+        writer.dateend = Now
+        writer.dateobs = writer.dateend.AddSeconds(-writer.naxis1 * frames * N / SampleRate)
+        writer.export(Nothing, path)
+    End Sub
+
 End Class

@@ -105,7 +105,7 @@ Public Class RSSServer
                     z = db(j) : db(j) = db(j + 1) : db(j + 1) = z
                 Next
             End If
-            Array.Copy(fefe, 0, db, db.Length - 2, 2)
+            Array.Copy(RSSBase.fefe, 0, db, db.Length - 2, 2)
             clientSocket.Send(db)
         End Set
     End Property

@@ -29,7 +29,7 @@ Public Class SPSMerge
                     writer.naxis1(0) += .naxis1
                 End If
                 Do Until writer.isfull
-                    writer.spectrum = reader()
+                    writer.spectrum = reader.spectrum
                 Loop
                 reader.close()
             End With
