@@ -407,26 +407,54 @@ Public Class SDRPlay
         If statuscallback IsNot Nothing Then statuscallback(text)
     End Sub
 
+    Private jobs As Integer, queued() As Double, clock As Stopwatch
+
+    ''' <summary>
+    ''' Makes spec with depth jobs in flight, windowing as winflag says.
+    ''' </summary>
+    Private Sub StartSpectralProcessing(depth As Integer, inttime As Double, Optional tapspath As String = Nothing)
+        spec = New SpectralProcessing(N, depth, inttime, k, 4, tapspath)
+        spec.WindowFlag = windowflag
+        ReDim queued(depth - 1)
+        jobs = 0
+        clock = Stopwatch.StartNew()
+    End Sub
+
+    ''' <summary>
+    ''' Hands data to spec and gives back the spectrum queued Latency calls earlier, or Nothing at
+    ''' first. SpectralProcessing takes a job to be done one integration time and 30 ms after it is
+    ''' queued (waittofinish), so a spectrum is waited for until then.
+    ''' </summary>
+    Private Function NextSpectrum(data() As Byte, result() As Double, inttime As Double) As Double()
+        queued(jobs Mod queued.Length) = clock.Elapsed.TotalSeconds
+        jobs += 1
+        result = spec.run(data, If(result, New Double(N - 1) {}))
+        Dim wait As Double = queued(jobs Mod queued.Length) + inttime + 0.03 - clock.Elapsed.TotalSeconds
+        If result IsNot Nothing AndAlso wait > 0 Then Threading.Thread.Sleep(CInt(Math.Ceiling(wait * 1000)))
+        Return result
+    End Function
+
     ''' <summary>
     ''' Records until stopflag is set: with SPS each frame becomes one spectrum and every
     ''' StreamingDuration spectra one file; with File the raw I/Q samples go to a new file every
     ''' StreamingDuration frames.
     ''' </summary>
     Public Sub Streaming(ByRef stopflag As Boolean, f1 As Double, f2 As Double, sinktype As DataSinkType, status As ToolStripStatusLabel, path As String)
-        Dim data(threads - 1)() As Byte, result() As Double = Nothing
+        ' Enough jobs in flight to cover the 30 ms that each may take.
+        Dim depth As Integer = Math.Max(threads, CInt(Math.Ceiling(1 + 0.03 * SampleRate / N)))
+        Dim data(depth - 1)() As Byte, result() As Double = Nothing
         Dim writer As SPSWriter = Nothing, rows As Long = 0, fid As IO.FileStream = Nothing
         Dim frames As Long = 0, spectra As Long = 0, files As Integer = 0, ticks As Integer = Environment.TickCount
         datasink = sinktype
         SetRecordIndices(f1, f2)
         Dim kept(recordindexend - recordindexstart) As Double
-        For j As Integer = 0 To threads - 1 : ReDim data(j)(4 * N - 1) : Next
+        For j As Integer = 0 To depth - 1 : ReDim data(j)(4 * N - 1) : Next
         If sinktype = DataSinkType.SPS Then
-            spec = New SpectralProcessing(N, threads, N / SampleRate, 1, 4)
-            spec.WindowFlag = windowflag
+            StartSpectralProcessing(depth, N / SampleRate)
             writer = NewWriter(StreamingDuration, False)
         End If
         Do Until stopflag
-            Dim frame() As Byte = data(frames Mod threads)
+            Dim frame() As Byte = data(frames Mod depth)
             ReadSamples(frame)
             frames += 1
             If sinktype = DataSinkType.File Then
@@ -434,7 +462,7 @@ Public Class SDRPlay
                 fid.Write(frame, 0, frame.Length)
                 If frames Mod StreamingDuration = 0 Then fid.Close() : fid = Nothing : files += 1
             Else
-                result = spec.run(frame, If(result, New Double(N - 1) {}))
+                result = NextSpectrum(frame, result, N / SampleRate)
                 If result IsNot Nothing Then
                     KeepBins(result, kept)
                     writer.spectrum(Offset, RSSScale) = kept
@@ -479,8 +507,7 @@ Public Class SDRPlay
         SetRecordIndices(f1, f2)
         Dim kept(recordindexend - recordindexstart) As Double, background(recordindexend - recordindexstart) As Double
         For j As Integer = 0 To threads - 1 : ReDim data(j)(4 * N * frames - 1) : Next
-        spec = New SpectralProcessing(N, threads, inttime, k, 4, tapspath)
-        spec.WindowFlag = windowflag
+        StartSpectralProcessing(threads, inttime, tapspath)
         Try
             Select Case sinktype
                 Case DataSinkType.RSS
@@ -495,7 +522,7 @@ Public Class SDRPlay
             Do Until stopflag
                 Dim block() As Byte = data(spectra Mod threads)
                 ReadSamples(block)
-                result = spec.run(block, If(result, New Double(N - 1) {}))
+                result = NextSpectrum(block, result, inttime)
                 If result IsNot Nothing Then
                     KeepBins(result, kept)
                     If bgs AndAlso bgn < backgroundaveragecount Then

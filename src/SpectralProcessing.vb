@@ -165,7 +165,7 @@ Public Class SpectralProcessing
     ' For example, N = 256 gives 4096.
     k1 = N << 4
     'If it takes more than dwell-time + max tuning time, spit out the results so far...
-    For f1 = 0 To frameagain - 1
+    For f1 = 0 To frameagain - k
       'circular FIR filter on N, k samples (buf2) to calculate n2 values and store in buf3
       If k > 1 Then
         tmp = info.buf3(x1)
@@ -175,12 +175,12 @@ Public Class SpectralProcessing
         tmp = buf4
       End If
       If info.buf1a IsNot Nothing Then
-        Buffer.BlockCopy(info.buf1a, bn1, buf2, 0, bn1a)
+        Buffer.BlockCopy(info.buf1a, bn1, buf2, 0, bn1a) : bn1 += bn1a
         For i1 = 0 To j2
           tmp(i1) = buf2(i1)
         Next
       Else
-        Buffer.BlockCopy(info.buf1b, f1 * k1, tmp, 0, k1)
+        Buffer.BlockCopy(info.buf1b, (f1 + k - 1) * k1, tmp, 0, k1)
       End If
       If k > 1 Then
         Array.Clear(buf4, 0, n2)

@@ -26,9 +26,9 @@ Public Class SPSReader
         binReader = New IO.BinaryReader(fid)
         Dim fidr = binReader
         Dim ds As String = New String(fidr.ReadChars(10))
-        Dim LOFREQ As Double = fidr.ReadDouble
-        Dim HIFREQ As Double = fidr.ReadDouble
-        freqcent = (LOFREQ + HIFREQ) / 2 : freqspan = HIFREQ - LOFREQ
+        ' Days since 1900-01-01, as RSSDate writes them.
+        dateobs = New Date(1900, 1, 1).AddDays(fidr.ReadDouble)
+        dateend = New Date(1900, 1, 1).AddDays(fidr.ReadDouble)
         latitude = fidr.ReadDouble
         longitude = fidr.ReadDouble
         Dim elev As Double = fidr.ReadDouble
@@ -50,7 +50,6 @@ Public Class SPSReader
         naxis1 = CInt(p(0).Substring(6))
         Dim LOF As Double = CDbl(p(1).Substring(4))
         Dim HIF As Double = CDbl(p(2).Substring(3))
-        ' The text-header frequencies replace those computed from the fixed fields.
         freqcent = (LOF + HIF) / 2 : freqspan = HIF - LOF
         naxis2 = CInt(p(3).Substring(5))
         ' A RCVR tag with no number means one receiver.
@@ -65,6 +64,7 @@ Public Class SPSReader
                 ' samples.
                 If data Is Nothing Then ReDim s(receivercount * naxis2 - 1) Else s = data
                 For j = 0 To s.Length - 1 : s(j) = binReader.ReadInt16 : Next
+                binReader.ReadBytes(fefe.Length) ' the 0xFE 0xFE that ends each row
                 Static datArray(2 * receivercount * naxis2 - 1) As Byte
                 Dim byteswritten As Integer = 2 * receivercount * naxis2
                 Buffer.BlockCopy(s, 0, datArray, 0, byteswritten)

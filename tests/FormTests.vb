@@ -1,0 +1,104 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The main window's own jobs: its configuration file, the observatory file and the checks it
+''' makes before a run.
+''' </summary>
+Public Class FormTests
+    Shared Function TempDir() As String
+        Dim d = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        IO.Directory.CreateDirectory(d)
+        Return d
+    End Function
+
+    ''' <summary>
+    ''' Opens the main window as the program does and loads a configuration holding the given tags.
+    ''' </summary>
+    Shared Function OpenForm(ParamArray tags() As String) As SDRPlay2RSS
+        Dim f As New SDRPlay2RSS()
+        f.Show()
+        Dim config = IO.Path.Combine(TempDir(), "test.config")
+        IO.File.WriteAllText(config, String.Join(vbCrLf, tags))
+        f.loadconfig(config)
+        Return f
+    End Function
+
+    ''' <summary>
+    ''' Clicks button to start a run and clicks it again to stop once done holds, or after 30 s.
+    ''' </summary>
+    Shared Sub RunUntil(button As Button, done As Func(Of Boolean))
+        Dim started = Now
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               If done() OrElse (Now - started).TotalSeconds > 30 Then t.Stop() : button.PerformClick()
+                           End Sub
+        t.Start()
+        button.PerformClick()
+    End Sub
+
+    ''' <summary>
+    ''' The channel of a row's highest value.
+    ''' </summary>
+    Shared Function Peak(Of T As IComparable)(row() As T) As Integer
+        Return Array.IndexOf(row, row.Max())
+    End Function
+
+    <Fact>
+    Sub SavedConfigurationLoadsIntoANewForm()
+        Dim d = TempDir()
+        Dim a = OpenForm("<streamingdatapath>" & d & "</streamingdatapath>", "<integratedatapath>/tmp</integratedatapath>", "<filterbank>False</filterbank>")
+        a.CenterFrequencyBox.Text = "1420.4"
+        a.RFBandwidthBox.SelectedIndex = 3
+        a.SampleRateBox.Text = "2.0"
+        a.FrameSizeBox1.SelectedIndex = 7
+        a.RecordRangeBox.Text = "1.2"
+        a.LogScaleMenuItem.PerformClick()
+        a.PolyphaseFilterBankToolStripMenuItem.PerformClick()
+        Dim first = IO.Path.Combine(d, "a.config"), second = IO.Path.Combine(d, "b.config")
+        a.saveconfig(first)
+
+        Dim b As New SDRPlay2RSS()
+        b.Show()
+        b.loadconfig(first)
+        Assert.Equal("1420.4", b.CenterFrequencyBox.Text)
+        Assert.Equal(3, b.RFBandwidthBox.SelectedIndex)
+        Assert.Equal("2.0", b.SampleRateBox.Text)
+        Assert.Equal(7, b.FrameSizeBox1.SelectedIndex)
+        Assert.Equal("1.2", b.RecordRangeBox.Text)
+        Assert.True(b.LogScaleMenuItem.Checked And b.StreamLogScaleMenuItem.Checked)
+        Assert.True(b.pfb)
+        b.saveconfig(second)
+        Assert.Equal(IO.File.ReadAllText(first), IO.File.ReadAllText(second))
+        Assert.Contains("<streamingdatapath>" & d & "</streamingdatapath>", IO.File.ReadAllText(second))
+    End Sub
+
+    <Fact>
+    Sub SavedObservatoryLoadsIntoNewObservatoryData()
+        Dim d = TempDir()
+        Dim a As New ObservatoryData(d)
+        a.ObserverBox.Text = "Observer"
+        a.ObservatoryBox.Text = "Station"
+        a.LocationBox.Text = "Field"
+        a.LatitudeBox.Text = (45.5).ToString()
+        a.LongitudeBox.Text = (-75.25).ToString()
+        a.TimeZoneBox.Text = "-5"
+        a.saveconfig(IO.Path.Combine(d, "ObservatoryLast.obs"))
+
+        Dim b As New ObservatoryData(d)
+        Assert.Equal("Observer", b.data.observer)
+        Assert.Equal("Station", b.data.q)
+        Assert.Equal("Field", b.data.location)
+        Assert.Equal(45.5, b.data.latitude)
+        Assert.Equal(-75.25, b.data.longitude)
+        Assert.Equal(-5, b.data.timezone)
+    End Sub
+
+    <Fact>
+    Sub IntegrateRejectsABandwidthAboveTheSampleRate()
+        Dim f = OpenForm()
+        f.SampleRateBox.Text = (6.0).ToString("F1")
+        f.IntegrateButton.PerformClick()
+        Assert.Equal(String.Format("SDRPlay2RSS.Integrate - rf passband ({0:F2} MHz) > sample rate ({1:F2} MHz)", 8.0, 6.0), f.StatusText.Text)
+        Assert.Null(GetType(SDRPlay2RSS).GetField("device", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
+    End Sub
+End Class
