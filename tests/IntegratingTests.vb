@@ -1,0 +1,120 @@
+Imports System.Net.Sockets
+
+''' <summary>
+''' The Integrate button on the receiver's stand-in, set up as in StreamingTests: the tone lies in
+''' channel 150 of the 201 kept between 28.35 and 28.55 MHz.
+''' </summary>
+Public Class IntegratingTests
+    Shared Function IntegrateTo(d As String, sink As Integer, done As Func(Of SDRPlay2RSS, Boolean), ParamArray tags() As String) As SDRPlay2RSS
+        Dim f = FormTests.OpenForm(tags.Concat({"<centerfrequency>" & (28.45).ToString() & "</centerfrequency>",
+                                   "<rfbandwidth>0</rfbandwidth>", "<samplerate>" & (0.256).ToString() & "</samplerate>",
+                                   "<framesize>5</framesize>", "<recordrange>" & (0.2).ToString() & "</recordrange>",
+                                   "<integrationtime>" & (0.05).ToString() & "</integrationtime>", "<integraterecordtime>1</integraterecordtime>",
+                                   "<integratedatapath>" & d & "</integratedatapath>", "<intdatasinkbox>" & sink & "</intdatasinkbox>", "<filterbank>False</filterbank>"}).ToArray())
+        FormTests.RunUntil(f.IntegrateButton, Function() done(f))
+        Return f
+    End Function
+
+    ''' <summary>
+    ''' The spectra that the File sink wrote, 201 doubles each.
+    ''' </summary>
+    Shared Function ReadSpectra(d As String) As Double()()
+        Dim bytes = IO.File.ReadAllBytes(IO.Directory.GetFiles(d, "*.spc").Single())
+        Dim values(bytes.Length \ 8 - 1) As Double
+        Buffer.BlockCopy(bytes, 0, values, 0, bytes.Length)
+        Return Enumerable.Range(0, values.Length \ 201).Select(Function(i) values.Skip(i * 201).Take(201).ToArray()).ToArray()
+    End Function
+
+    Shared Function Tone(bin As Integer, amplitude As Double) As Short()
+        Dim iq(511) As Short
+        For n = 0 To 255
+            iq(2 * n) = amplitude * Math.Cos(2 * Math.PI * bin * n / 256)
+            iq(2 * n + 1) = amplitude * Math.Sin(2 * Math.PI * bin * n / 256)
+        Next
+        Return iq
+    End Function
+
+    <Fact>
+    Sub EveryBlockIsIntegrated()
+        Dim data(2047) As Byte
+        Buffer.BlockCopy(Tone(10, 1000), 0, data, 0, 1024)
+        Buffer.BlockCopy(Tone(50, 1000), 0, data, 1024, 1024)
+        Dim spec As New SpectralProcessing(256, 1, 0.1)
+        Dim result(255) As Double
+        spec.run(data, result)
+        spec.waittofinish()
+        spec.close()
+        ' Each tone fills its bin in one block of two: 1000² * 256 / 2.
+        Assert.InRange(result(10), 1.2E+8, 1.36E+8)
+        Assert.InRange(result(50), 1.2E+8, 1.36E+8)
+    End Sub
+
+    <Fact>
+    Sub IntegratingToRSSFeedsTheViewer()
+        Dim intro As String = "", peaks As New List(Of Integer)
+        Dim viewer = Threading.Tasks.Task.Run(
+            Sub()
+                Dim client As TcpClient = Nothing
+                For attempt = 1 To 100
+                    Try
+                        client = New TcpClient("localhost", SDRPlay.RSSPort)
+                        Exit For
+                    Catch ex As SocketException
+                        Threading.Thread.Sleep(100)
+                    End Try
+                Next
+                Dim reader As New IO.BinaryReader(client.GetStream())
+                While Not intro.EndsWith("|C 201|")
+                    intro &= ChrW(reader.ReadByte())
+                End While
+                For frame = 1 To 5
+                    Dim values = Enumerable.Range(0, 201).Select(Function(j) reader.ReadInt16()).Reverse().ToArray()
+                    Assert.Equal({&HFE, &HFE}, reader.ReadBytes(2).Select(Function(b) CInt(b)))
+                    peaks.Add(FormTests.Peak(values))
+                Next
+                client.Close()
+            End Sub)
+        IntegrateTo(FormTests.TempDir(), 0, Function(f) viewer.IsCompleted, "<logscale>True</logscale>", "<rssscale>" & (0.01).ToString() & "</rssscale>")
+        viewer.Wait()
+        Assert.Equal("F 28450000|S 200000|O 0|C 201|", intro)
+        Assert.Equal({150, 150, 150, 150, 150}, peaks)
+    End Sub
+
+    <Fact>
+    Sub IntegratingToSPSExportsTheBufferOnTrigger()
+        Dim d = FormTests.TempDir(), started = Now
+        IntegrateTo(d, 1, Function(f)
+                              If (Now - started).TotalSeconds > 1 AndAlso IO.Directory.GetFiles(d).Length = 0 Then f.TriggerEventButton.PerformClick()
+                              Return IO.Directory.GetFiles(d).Length > 0
+                          End Function, "<logscale>True</logscale>", "<rssscale>" & (0.00025).ToString() & "</rssscale>")
+        Dim r As New SPSReader(IO.Directory.GetFiles(d, "*.sps").First())
+        ' One second of 50-frame spectra; the newest comes last.
+        Assert.Equal(20, r.naxis1)
+        Dim last() As Short = Nothing
+        For i = 1 To r.naxis1 : last = r.spectrum : Next
+        Assert.Equal(150, FormTests.Peak(last))
+        r.close()
+    End Sub
+
+    <Fact>
+    Sub IntegratingThroughTheFilterBankKeepsTheTone()
+        Dim d = FormTests.TempDir(), started = Now
+        IntegrateTo(d, 2, Function(f) (Now - started).TotalSeconds > 1, "<filterbank>True</filterbank>")
+        Dim spectra = ReadSpectra(d)
+        Assert.NotEmpty(spectra)
+        Assert.All(spectra, Sub(s) Assert.Equal(150, FormTests.Peak(s)))
+    End Sub
+
+    <Fact>
+    Sub BackgroundSubtractionTakesTheBackgroundOut()
+        Dim d = FormTests.TempDir(), started = Now
+        IntegrateTo(d, 2, Function(f) (Now - started).TotalSeconds > 1, "<backgroundaverageenable>True</backgroundaverageenable>", "<backgroundaveragecount>3</backgroundaveragecount>")
+        Dim spectra = ReadSpectra(d)
+        Assert.True(spectra.Length > 4)
+        Dim tone = spectra(0)(150)
+        Assert.Equal(150, FormTests.Peak(spectra(0)))
+        For Each s In spectra.Skip(3)
+            Assert.InRange(s(150), -0.05 * tone, 0.05 * tone)
+        Next
+    End Sub
+End Class
