@@ -87,7 +87,7 @@ Public Class SPSWriter
     Public Sub WriteHeader()
         ' In linear mode, a partly filled buffer is cut down to the spectra actually written, so
         ' the SWEEPS tag matches the data that follows.
-        If Not circular AndAlso Not isfull Then naxis1(0) = currentspectrum
+        If Not circular AndAlso currentspectrum < naxis1 Then naxis1(0) = currentspectrum
         ' obs must be set before writing; its station fields replace any set directly on this
         ' instance.
         With obs
