@@ -440,8 +440,9 @@ Public Class SDRPlay
     ''' StreamingDuration frames.
     ''' </summary>
     Public Sub Streaming(ByRef stopflag As Boolean, f1 As Double, f2 As Double, sinktype As DataSinkType, status As ToolStripStatusLabel, path As String)
-        ' Enough jobs in flight to cover the 30 ms that each may take.
-        Dim depth As Integer = Math.Max(threads, CInt(Math.Ceiling(1 + 0.03 * SampleRate / N)))
+        ' Enough jobs in flight to cover the 30 ms that each may take, up to 64, since close waits
+        ' that long for each.
+        Dim depth As Integer = Math.Min(64, Math.Max(threads, CInt(Math.Ceiling(1 + 0.03 * SampleRate / N))))
         Dim data(depth - 1)() As Byte, result() As Double = Nothing
         Dim writer As SPSWriter = Nothing, rows As Long = 0, fid As IO.FileStream = Nothing
         Dim frames As Long = 0, spectra As Long = 0, files As Integer = 0, ticks As Integer = Environment.TickCount
