@@ -446,6 +446,7 @@ Public Class SDRPlay
         Dim data(depth - 1)() As Byte, result() As Double = Nothing
         Dim writer As SPSWriter = Nothing, rows As Long = 0, fid As IO.FileStream = Nothing
         Dim frames As Long = 0, spectra As Long = 0, files As Integer = 0, ticks As Integer = Environment.TickCount
+        k = 1
         datasink = sinktype
         SetRecordIndices(f1, f2)
         Dim kept(recordindexend - recordindexstart) As Double
