@@ -50,6 +50,15 @@ Public Class IntegratingTests
     End Sub
 
     <Fact>
+    Sub AShortTapsFileIsRefused()
+        Dim d = FormTests.TempDir()
+        Dim taps = IO.Path.Combine(d, "LPF00025604.fcf")
+        IO.File.WriteAllText(taps, New String(CChar(vbLf), 17) & String.Concat(Enumerable.Repeat("0.5" & vbLf, 10)))
+        Dim ex = Assert.Throws(Of ArgumentException)(Function() New SpectralProcessing(256, 1, 0.1, 4, 4, d))
+        Assert.Equal("SpectralProcessing.process - incorrect number 11 of taps found in the filter file " & taps & "; 1024 expected.", ex.Message)
+    End Sub
+
+    <Fact>
     Sub IntegratingToRSSFeedsTheViewer()
         Dim intro As String = "", peaks As New List(Of Integer)
         Dim viewer = Threading.Tasks.Task.Run(
