@@ -47,7 +47,7 @@ Public Module StringFunctions
     ''' ArgumentException when either is absent. Every caller passes False as the third argument,
     ''' which changes nothing.
     ''' </summary>
-    Public Function XMLTag(text As String, tag As String, Optional flag As Boolean = False) As String
+    Public Function XMLTag(text As String, tag As String, flag As Boolean) As String
         Dim i As Integer = text.IndexOf("<" & tag & ">")
         Dim j As Integer = If(i < 0, -1, text.IndexOf("</" & tag & ">", i))
         If j < 0 Then Throw New ArgumentException(sprintf("XMLTag - tag %s not found.", tag))

@@ -20,10 +20,6 @@ Public Class SPSFileTests
         Return IO.Path.Combine(d, name)
     End Function
 
-    Shared Function ReadAll(file As String) As SPSReader
-        Return New SPSReader(file)
-    End Function
-
     Shared Function Rows(r As SPSReader) As Short()()
         Dim all = Enumerable.Range(0, r.naxis1).Select(Function(i) r.spectrum).ToArray()
         r.close()
@@ -47,7 +43,7 @@ Public Class SPSFileTests
     <Fact>
     Sub WrittenFileReadsBack()
         Dim written = {New Short() {1, 2, 3, 4}, New Short() {5, 6, 7, 8}, New Short() {4095, 0, 9, 10}}
-        Dim r = ReadAll(WriteFile(FormTests.TempDir(), "x.sps", t0, written))
+        Dim r = New SPSReader(WriteFile(FormTests.TempDir(), "x.sps", t0, written))
         Assert.Equal(3, r.naxis1)
         Assert.Equal(4, r.naxis2)
         Assert.Equal(ColorRes.twelvebit, r.c)
