@@ -24,9 +24,10 @@ Public Class ObservatoryData
         If Not String.IsNullOrEmpty(path) Then
           lastpath = My.Computer.FileSystem.CombinePath(path,lastpath)
         End If
+        ' data starts as the designer defaults, such as a time zone of -4, and keeps them when the
+        ' last file is missing or unreadable, as any failure is swallowed.
+        ds()
         Try
-            ' Any failure is swallowed, so a missing or unreadable last file leaves the designer
-            ' defaults in place, such as a time zone of -4.
             filelast = loadconfig(lastpath)
         Catch
         End Try

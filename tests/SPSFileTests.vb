@@ -4,8 +4,12 @@
 Public Class SPSFileTests
     Shared ReadOnly t0 As New Date(2026, 3, 1, 12, 0, 0)
 
+    ''' <summary>
+    ''' The observatory comes from a folder with no ObservatoryLast.obs, so it holds the designer's
+    ''' defaults.
+    ''' </summary>
     Sub New()
-        SPSWriter.obs = New ObservatoryData(Nothing)
+        SPSWriter.obs = New ObservatoryData(FormTests.TempDir())
     End Sub
 
     ''' <summary>
@@ -51,6 +55,8 @@ Public Class SPSFileTests
         Assert.Equal(1000000.0, r.freqspan)
         Assert.Equal(t0, r.dateobs)
         Assert.Equal(t0.AddHours(1), r.dateend)
+        Assert.Equal("", r.author)
+        Assert.Equal(-4S, r.timezone)
         Assert.Equal(written, Rows(r))
     End Sub
 
