@@ -101,4 +101,13 @@ Public Class FormTests
         Assert.Equal(String.Format("SDRPlay2RSS.Integrate - rf passband ({0:F2} MHz) > sample rate ({1:F2} MHz)", 8.0, 6.0), f.StatusText.Text)
         Assert.Null(GetType(SDRPlay2RSS).GetField("device", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
     End Sub
+
+    <Fact>
+    Sub ABadOffsetIncrementLeavesTheOffset()
+        Dim f = OpenForm()
+        f.OffsetIncrementBox.Text = "abc"
+        f.OffsetUpButton.PerformClick()
+        Assert.Equal("0.1", f.OffsetLabel.Text)
+        Assert.StartsWith("SDRPlay2RSS.OffsetUpButton_click - ", f.StatusText.Text)
+    End Sub
 End Class

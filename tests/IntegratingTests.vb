@@ -25,7 +25,7 @@ Public Class IntegratingTests
         Return Enumerable.Range(0, values.Length \ 201).Select(Function(i) values.Skip(i * 201).Take(201).ToArray()).ToArray()
     End Function
 
-    Shared Function Tone(bin As Integer, amplitude As Double) As Short()
+    Shared Function Tone(bin As Double, amplitude As Double) As Short()
         Dim iq(511) As Short
         For n = 0 To 255
             iq(2 * n) = amplitude * Math.Cos(2 * Math.PI * bin * n / 256)
@@ -47,6 +47,20 @@ Public Class IntegratingTests
         ' Each tone fills its bin in one block of two: 1000² * 256 / 2.
         Assert.InRange(result(10), 1.2E+8, 1.36E+8)
         Assert.InRange(result(50), 1.2E+8, 1.36E+8)
+    End Sub
+
+    <Fact>
+    Sub WindowingCutsTheLeakageOfAnOffBinTone()
+        Dim data(1023) As Byte
+        Buffer.BlockCopy(Tone(10.5, 1000), 0, data, 0, 1024)
+        Dim power = Function(window As Boolean)
+                        Dim spec As New SpectralProcessing(256, 1, 0.1) With {.WindowFlag = window}
+                        Dim result(255) As Double
+                        spec.run(data, result)
+                        spec.close()
+                        Return result(60)
+                    End Function
+        Assert.InRange(10 * Math.Log10(power(False) / power(True)), 15, Double.MaxValue)
     End Sub
 
     <Fact>
@@ -112,6 +126,19 @@ Public Class IntegratingTests
         Dim spectra = ReadSpectra(d)
         Assert.NotEmpty(spectra)
         Assert.All(spectra, Sub(s) Assert.Equal(150, FormTests.Peak(s)))
+    End Sub
+
+    <Fact>
+    Sub GainDownDuringARunRaisesTheToneByOneDecibel()
+        Dim d = FormTests.TempDir(), clickedat = 0.0
+        ' The status counts the spectra; the click comes after ten, the stop ten after that.
+        IntegrateTo(d, 2, Function(f)
+                              Dim n = Val(Mid(f.StatusText.Text, 17))
+                              If clickedat = 0 AndAlso n > 10 Then f.GainDownButton.PerformClick() : clickedat = n
+                              Return clickedat > 0 AndAlso n > clickedat + 10
+                          End Function, "<logscale>True</logscale>")
+        Dim spectra = ReadSpectra(d)
+        Assert.InRange(spectra.Last()(150) - spectra.First()(150), 0.7, 1.3)
     End Sub
 
     <Fact>
