@@ -44,7 +44,7 @@ Public Class ObservatoryData
         End If
         ' Only an existing file is read, so the boxes are never cleared by a bad name.
         If Not String.IsNullOrEmpty(filename) AndAlso My.Computer.FileSystem.FileExists(filename) Then
-            Dim fr As String = My.Computer.FileSystem.ReadAllText(filename, System.Text.Encoding.ASCII)
+            Dim fr As String = My.Computer.FileSystem.ReadAllText(filename, System.Text.Encoding.UTF8)
 
             Try
                 ObserverBox.Text = XMLTag(fr, "observer", False)
@@ -100,7 +100,7 @@ Public Class ObservatoryData
             fr = fr & XMLEnclose(LatitudeBox.Text, "latitude") & vbCrLf
             fr = fr & XMLEnclose(LongitudeBox.Text, "longitude") & vbCrLf
             fr = fr & XMLEnclose(TimeZoneBox.Text, "timezone") & vbCrLf
-            My.Computer.FileSystem.WriteAllText(filename, fr, False, System.Text.Encoding.ASCII)
+            My.Computer.FileSystem.WriteAllText(filename, fr, False, System.Text.Encoding.UTF8)
             Me.Text = sprintf("%s - %s", Me.Name, My.Computer.FileSystem.GetName(filename))
             Return filename
         End If

@@ -297,8 +297,9 @@ Public Class SDRPlay
         Set(v As Integer)
             ' Sent as absolute with immediate update, so v replaces the current reduction rather
             ' than adding to it.
-            mir_sdr_SetGr(v, GRRelAbs.absolute, GRUpdate.immediate)
-            gr = v
+            ' The stored value changes only when the device takes it.
+            r = mir_sdr_SetGr(v, GRRelAbs.absolute, GRUpdate.immediate)
+            If r = mir_sdr_ErrT.mir_sdr_Success Then gr = v
         End Set
     End Property
 
@@ -455,42 +456,45 @@ Public Class SDRPlay
             StartSpectralProcessing(depth, N / SampleRate)
             writer = NewWriter(StreamingDuration, False)
         End If
-        Do Until stopflag
-            Dim frame() As Byte = data(frames Mod depth)
-            ReadSamples(frame)
-            frames += 1
-            If sinktype = DataSinkType.File Then
-                If fid Is Nothing Then fid = New IO.FileStream(My.Computer.FileSystem.CombinePath(path, Date.UtcNow.ToString(RSSBase.fileformat & "fff") & ".iq"), IO.FileMode.Create)
-                fid.Write(frame, 0, frame.Length)
-                If frames Mod StreamingDuration = 0 Then fid.Close() : fid = Nothing : files += 1
-            Else
-                result = NextSpectrum(frame, result, N / SampleRate)
-                If result IsNot Nothing Then
-                    KeepBins(result, kept)
-                    writer.spectrum(Offset, RSSScale) = kept
-                    spectra += 1 : rows += 1
-                    If writer.isfull Then
-                        writer.dateend = Now
-                        writer.export(Nothing, path)
-                        files += 1 : rows = 0
-                        writer = NewWriter(StreamingDuration, False)
+        Try
+            Do Until stopflag
+                Dim frame() As Byte = data(frames Mod depth)
+                ReadSamples(frame)
+                frames += 1
+                If sinktype = DataSinkType.File Then
+                    If fid Is Nothing Then fid = New IO.FileStream(My.Computer.FileSystem.CombinePath(path, Date.UtcNow.ToString(RSSBase.fileformat & "fff") & ".iq"), IO.FileMode.Create)
+                    fid.Write(frame, 0, frame.Length)
+                    If frames Mod StreamingDuration = 0 Then fid.Close() : fid = Nothing : files += 1
+                Else
+                    result = NextSpectrum(frame, result, N / SampleRate)
+                    If result IsNot Nothing Then
+                        KeepBins(result, kept)
+                        writer.spectrum(Offset, RSSScale) = kept
+                        spectra += 1 : rows += 1
+                        If writer.isfull Then
+                            writer.dateend = Now
+                            writer.export(Nothing, path)
+                            files += 1 : rows = 0
+                            writer = NewWriter(StreamingDuration, False)
+                        End If
                     End If
                 End If
+                If Environment.TickCount - ticks > 100 Then
+                    status.Text = sprintf("Streaming ... %d frames, %d spectra, %d files written.", frames, spectra, files)
+                    Application.DoEvents()
+                    ticks = Environment.TickCount
+                End If
+            Loop
+            If rows > 0 Then
+                writer.dateend = Now
+                writer.export(Nothing, path)
+                files += 1
             End If
-            If Environment.TickCount - ticks > 100 Then
-                status.Text = sprintf("Streaming ... %d frames, %d spectra, %d files written.", frames, spectra, files)
-                Application.DoEvents()
-                ticks = Environment.TickCount
-            End If
-        Loop
-        If fid IsNot Nothing Then fid.Close() : files += 1
-        If rows > 0 Then
-            writer.dateend = Now
-            writer.export(Nothing, path)
-            files += 1
-        End If
-        If spec IsNot Nothing Then spec.close()
-        mir_sdr_Uninit()
+        Finally
+            If fid IsNot Nothing Then fid.Close() : files += 1
+            If spec IsNot Nothing Then spec.close()
+            mir_sdr_Uninit()
+        End Try
         status.Text = sprintf("Streaming stopped: %d frames, %d spectra, %d files written.", frames, spectra, files)
     End Sub
 

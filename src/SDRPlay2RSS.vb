@@ -100,14 +100,14 @@ Public Class SDRPlay2RSS
             ' Lets the yellow button and the status text paint before the run begins.
             Application.DoEvents()
 
-            ' Text converts with the current culture, so "27.0" becomes 27,000,000 Hz.
-            cf = CenterFrequencyBox.Text * MHz
-            sr = SampleRateBox.Text * MHz
-            ' Item i of FrameSizeBox1 is 2^(i+3), so index 0 gives 8 samples and index 5 gives
-            ' 256. The shift depends on the list starting at "2^3".
-            framesize = 1 << (FrameSizeBox1.SelectedIndex + 3)
-
             Try
+                ' Text converts with the current culture, so "27.0" becomes 27,000,000 Hz.
+                cf = CenterFrequencyBox.Text * MHz
+                sr = SampleRateBox.Text * MHz
+                ' Item i of FrameSizeBox1 is 2^(i+3), so index 0 gives 8 samples and index 5 gives
+                ' 256. The shift depends on the list starting at "2^3".
+                framesize = 1 << (FrameSizeBox1.SelectedIndex + 3)
+
                 ' The enum value is treated as kHz, so dividing by kHz gives MHz. A value of 8000
                 ' gives 8.0 MHz: it is rejected against a 6.0 MHz sample rate and passes against
                 ' 12.0 MHz.
@@ -157,7 +157,7 @@ Public Class SDRPlay2RSS
                 offset = device.Offset
                 gr = device.GainReduction
                 device = Nothing
-            Catch ex As ArgumentException
+            Catch ex As Exception
                 StatusText.Text = "SDRPlayTest.Streaming - " + ex.Message
             End Try
 
@@ -219,64 +219,67 @@ Public Class SDRPlay2RSS
             End Select
             Application.DoEvents()
 
-            'determine center freq and rate
-            cf = CenterFrequencyBox.Text * MHz
-            sr = SampleRateBox.Text * MHz
-            framesize = 1 << (FrameSizeBox1.SelectedIndex + 3)
-
             Try
-                span = RecordRangeBox.Text * MHz
-            Catch
-                span = sr
-            End Try
-            f1 = cf - span / 2
-            f2 = cf + span / 2
+                'determine center freq and rate
+                cf = CenterFrequencyBox.Text * MHz
+                sr = SampleRateBox.Text * MHz
+                framesize = 1 << (FrameSizeBox1.SelectedIndex + 3)
 
-            If (rfbw / kHz > sr / MHz) Then
-                StatusText.Text = sprintf("%s.Integrate - rf passband (%4.2f MHz) > sample rate (%4.2f MHz)", Me.GetType.Name, rfbw / kHz, sr / MHz)
-            Else
                 Try
-                    'configure circular buffer controls
-                    device = New SDRPlay(cf, rfbw, sr, framesize, AddressOf statustextcallback)
-                    device.GainReduction = gr
-                    device.Offset = offset
-                    device.RSSScale = RSSScaleBox.Text
-                    device.TrigThreshold = triggerthreshold
-                    device.backgroundaveragecount = backgroundaveragecount
-                    ' This is the circular buffer length in I/Q frames. For 10 s at 12 MHz with
-                    ' 256-sample frames it gives 468,750. CInt throws OverflowException once the
-                    ' count passes 2,147,483,647.
-                    device.StreamingDuration = CInt(Integraterecordtime * device.SampleRate / framesize) 'duration in I/Q frames
-                    device.LogScale = LogScaleMenuItem.Checked
-                    device.winflag = WindowFunctionMenuItem.Checked
-                    device.statuscallback = AddressOf statustextcallback
+                    span = RecordRangeBox.Text * MHz
+                Catch
+                    span = sr
+                End Try
+                f1 = cf - span / 2
+                f2 = cf + span / 2
 
-                    bgcolor = IntegrateButton.BackColor
-                    IntegrateButton.BackColor = Color.Yellow
-                    Select Case IntDataSinkBox.SelectedIndex
-                        Case 0
-                            sinktype = DataSinkType.RSS
-                        Case 1
-                            sinktype = DataSinkType.SPS
-                        Case 2
-                            sinktype = DataSinkType.File
-                    End Select
-
+                If (rfbw / kHz > sr / MHz) Then
+                    StatusText.Text = sprintf("%s.Integrate - rf passband (%4.2f MHz) > sample rate (%4.2f MHz)", Me.GetType.Name, rfbw / kHz, sr / MHz)
+                Else
                     Try
+                        'configure circular buffer controls
+                        device = New SDRPlay(cf, rfbw, sr, framesize, AddressOf statustextcallback)
+                        device.GainReduction = gr
+                        device.Offset = offset
+                        device.RSSScale = RSSScaleBox.Text
+                        device.TrigThreshold = triggerthreshold
+                        device.backgroundaveragecount = backgroundaveragecount
+                        ' This is the circular buffer length in I/Q frames. For 10 s at 12 MHz with
+                        ' 256-sample frames it gives 468,750.
+                        device.StreamingDuration = CLng(Integraterecordtime * device.SampleRate / framesize) 'duration in I/Q frames
+                        device.LogScale = LogScaleMenuItem.Checked
                         device.winflag = WindowFunctionMenuItem.Checked
-                        device.Integrating(IntTimeBox.Text, f1, f2, stopflag, pfb, bgs, Integraterecordtime, sinktype, IntegrateDataPath, FilterTapsPath)
-                        StatusText.Text = "Done."
-                    Catch ex As Exception
+                        device.statuscallback = AddressOf statustextcallback
+
+                        bgcolor = IntegrateButton.BackColor
+                        IntegrateButton.BackColor = Color.Yellow
+                        Select Case IntDataSinkBox.SelectedIndex
+                            Case 0
+                                sinktype = DataSinkType.RSS
+                            Case 1
+                                sinktype = DataSinkType.SPS
+                            Case 2
+                                sinktype = DataSinkType.File
+                        End Select
+
+                        Try
+                            device.winflag = WindowFunctionMenuItem.Checked
+                            device.Integrating(IntTimeBox.Text, f1, f2, stopflag, pfb, bgs, Integraterecordtime, sinktype, IntegrateDataPath, FilterTapsPath)
+                            StatusText.Text = "Done."
+                        Catch ex As Exception
+                            StatusText.Text = Me.GetType.Name + ".Integrate - " & ex.Message
+                        End Try
+
+                        offset = device.Offset
+                        gr = device.GainReduction
+                        device = Nothing
+                    Catch ex As ArgumentException
                         StatusText.Text = Me.GetType.Name + ".Integrate - " & ex.Message
                     End Try
-
-                    offset = device.Offset
-                    gr = device.GainReduction
-                    device = Nothing
-                Catch ex As ArgumentException
-                    StatusText.Text = Me.GetType.Name + ".Integrate - " & ex.Message
-                End Try
-            End If
+                End If
+            Catch ex As Exception
+                StatusText.Text = Me.GetType.Name + ".Integrate - " & ex.Message
+            End Try
 
             IntegrateButton.BackColor = bgcolor
             StreamingButton.Enabled = True
@@ -314,7 +317,7 @@ Public Class SDRPlay2RSS
             ' current value and the rest still load.
             If Not String.IsNullOrEmpty(filename) AndAlso _
             My.Computer.FileSystem.FileExists(filename) Then
-                configstring = My.Computer.FileSystem.ReadAllText(filename, System.Text.Encoding.ASCII)
+                configstring = My.Computer.FileSystem.ReadAllText(filename, System.Text.Encoding.UTF8)
 
                 'get center frequency
                 Try
@@ -527,7 +530,7 @@ Public Class SDRPlay2RSS
         End If
 
         ' Tag names written here must match those read in loadconfig, one tag per line. The file
-        ' is written as ASCII, so characters outside ASCII in paths become "?".
+        ' is written as UTF-8, so paths keep characters outside ASCII.
         If Not String.IsNullOrEmpty(filename) Then
             'append center frequency
             configstring += XMLEnclose(CenterFrequencyBox.Text, "centerfrequency") + vbCrLf
@@ -602,7 +605,7 @@ Public Class SDRPlay2RSS
             configstring += XMLEnclose(WindowFunctionMenuItem.Checked.ToString, "windowfunction") + vbCrLf
 
             'write configuration file (xml)
-            My.Computer.FileSystem.WriteAllText(filename, configstring, False, System.Text.Encoding.ASCII)
+            My.Computer.FileSystem.WriteAllText(filename, configstring, False, System.Text.Encoding.UTF8)
             StatusText.Text = "Configuation saved."
             Me.Text = sprintf("%s - %s", Me.GetType.Name, My.Computer.FileSystem.GetName(filename))
             Return filename
@@ -631,12 +634,14 @@ Public Class SDRPlay2RSS
     ''' Writes ReceiverLast.config without a dialog; it is the file loaded at the next start.
     ''' </summary>
     Private Sub SDRPlayTest_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
-        'save last configuration on close
+        'save last configuration on close, and ask a running acquisition to stop
         saveconfig(My.Computer.FileSystem.CombinePath(My.Computer.FileSystem.CurrentDirectory, "ReceiverLast.config"))
+        If device IsNot Nothing Then stopflag = True
     End Sub
 
     Private Sub ExitToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExitToolStripMenuItem.Click
-        'close the form
+        'close the form, asking a running acquisition to stop
+        If device IsNot Nothing Then stopflag = True
         While (device IsNot Nothing AndAlso Not stopflag)
             Threading.Thread.Sleep(100)
             Application.DoEvents()
@@ -664,7 +669,7 @@ Public Class SDRPlay2RSS
             gr = device.GainReduction
             GainReductionBox.Text = sprintf("Gain reduction (%d)", device.GainReduction)
         Else
-            gr -= 1
+            gr = Math.Max(0, gr - 1)
             GainReductionBox.Text = sprintf("Gain reduction (%d)", gr)
         End If
     End Sub
@@ -712,7 +717,7 @@ Public Class SDRPlay2RSS
     Private Sub TriggerThresholdMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles TriggerThresholdMenuItem.Click
         Dim h As String = InputBox("Stream trigger threshold", "Stream", triggerthreshold.ToString)
 
-        If (h <> "") Then
+        If (h <> "") AndAlso IsNumeric(h) Then
             triggerthreshold = h
             TriggerThresholdMenuItem.Text = sprintf("Trigger threshold %3.1f", triggerthreshold)
 
@@ -726,7 +731,7 @@ Public Class SDRPlay2RSS
     ByVal e As System.EventArgs) Handles BackgroundCountMenuItem.Click
         Dim h As String = InputBox("Background average count", "Integrate", backgroundaveragecount.ToString)
 
-        If (h <> "") Then
+        If (h <> "") AndAlso IsNumeric(h) Then
             backgroundaveragecount = CInt(CSng(h))
             BackgroundCountMenuItem.Text = sprintf("Background average %d", backgroundaveragecount)
 
@@ -739,9 +744,9 @@ Public Class SDRPlay2RSS
     Private Sub StreamingRecordTimeToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles StreamingRecordTimeToolStripMenuItem.Click
         Dim h As String = InputBox("StreamingRecordTime", "Streaming", Streamingrecordtime.ToString)
 
-        If (h <> "") Then
+        If (h <> "") AndAlso IsNumeric(h) Then
             Streamingrecordtime = CSng(h)
-            StreamingRecordTimeToolStripMenuItem.Text = sprintf("Streaming record time %d s", Streamingrecordtime)
+            StreamingRecordTimeToolStripMenuItem.Text = sprintf("Streaming record time %4.2f s", Streamingrecordtime)
 
             ' Applies to a running device at once, in frames: seconds * sample rate / frame size.
             If Not device Is Nothing Then device.StreamingDuration = CLng(Streamingrecordtime * device.SampleRate / device.N)
@@ -773,9 +778,9 @@ Public Class SDRPlay2RSS
     Private Sub IntegrateRecordTimeToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles IntegrateRecordTimeToolStripMenuItem.Click
         Dim h As String = InputBox("IntegrateRecordTime", "Integrate", Integraterecordtime.ToString)
 
-        If (h <> "") Then
+        If (h <> "") AndAlso IsNumeric(h) Then
             Integraterecordtime = CSng(h)
-            IntegrateRecordTimeToolStripMenuItem.Text = sprintf("Integrate record time %d s", Integraterecordtime)
+            IntegrateRecordTimeToolStripMenuItem.Text = sprintf("Integrate record time %4.2f s", Integraterecordtime)
 
             ' Same frame conversion for a running device: seconds * sample rate / frame size.
             If Not device Is Nothing Then device.StreamingDuration = CLng(Integraterecordtime * device.SampleRate / device.N)

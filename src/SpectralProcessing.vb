@@ -88,8 +88,8 @@ Public Class SpectralProcessing
     Dim f() As String
     Dim tapstring As String = My.Computer.FileSystem.ReadAllText(filename, Text.Encoding.ASCII)
     f = tapstring.Split(CType(vbLf, Char))
-    If f.Length - 17 < 4 * N Then
-      Throw New ArgumentException(sprintf("%s.process - incorrect number %d of taps found in the filter file %s; %d expected.", Me.GetType().Name, f.Length - 17, filename, 4 * N))
+    If f.Length - 17 < k * N Then
+      Throw New ArgumentException(sprintf("%s.process - incorrect number %d of taps found in the filter file %s; %d expected.", Me.GetType().Name, f.Length - 17, filename, k * N))
     End If
     'retrieve taps from the filter file...
     Dim taps()() As Double

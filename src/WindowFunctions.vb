@@ -32,6 +32,7 @@ Public Class WindowFunctions
         dwset = {0.35875, 0.48829, 0.14128, 0.01168}
 
       Case wfType.FlatTop
+        dwset = {0.21557895, 0.41663158, 0.277263158, 0.083578947, 0.006947368}
     End Select
 
     ReDim wd(0 To N - 1), ws(0 To N - 1)

@@ -46,7 +46,7 @@ Public Class FormTests
     <Fact>
     Sub SavedConfigurationLoadsIntoANewForm()
         Dim d = TempDir()
-        Dim a = OpenForm("<streamingdatapath>" & d & "</streamingdatapath>", "<integratedatapath>/tmp</integratedatapath>", "<filterbank>False</filterbank>")
+        Dim a = OpenForm("<streamingdatapath>" & d & "</streamingdatapath>", "<integratedatapath>/tmp/données</integratedatapath>", "<filterbank>False</filterbank>")
         a.CenterFrequencyBox.Text = "1420.4"
         a.RFBandwidthBox.SelectedIndex = 3
         a.SampleRateBox.Text = "2.0"
@@ -70,6 +70,7 @@ Public Class FormTests
         b.saveconfig(second)
         Assert.Equal(IO.File.ReadAllText(first), IO.File.ReadAllText(second))
         Assert.Contains("<streamingdatapath>" & d & "</streamingdatapath>", IO.File.ReadAllText(second))
+        Assert.Contains("<integratedatapath>/tmp/données</integratedatapath>", IO.File.ReadAllText(second))
     End Sub
 
     <Fact>
@@ -78,7 +79,7 @@ Public Class FormTests
         Dim a As New ObservatoryData(d)
         a.ObserverBox.Text = "Observer"
         a.ObservatoryBox.Text = "Station"
-        a.LocationBox.Text = "Field"
+        a.LocationBox.Text = "Montréal"
         a.LatitudeBox.Text = (45.5).ToString()
         a.LongitudeBox.Text = (-75.25).ToString()
         a.TimeZoneBox.Text = "-5"
@@ -87,7 +88,7 @@ Public Class FormTests
         Dim b As New ObservatoryData(d)
         Assert.Equal("Observer", b.data.observer)
         Assert.Equal("Station", b.data.q)
-        Assert.Equal("Field", b.data.location)
+        Assert.Equal("Montréal", b.data.location)
         Assert.Equal(45.5, b.data.latitude)
         Assert.Equal(-75.25, b.data.longitude)
         Assert.Equal(-5, b.data.timezone)
@@ -100,6 +101,47 @@ Public Class FormTests
         f.IntegrateButton.PerformClick()
         Assert.Equal(String.Format("SDRPlay2RSS.Integrate - rf passband ({0:F2} MHz) > sample rate ({1:F2} MHz)", 8.0, 6.0), f.StatusText.Text)
         Assert.Null(GetType(SDRPlay2RSS).GetField("device", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
+    End Sub
+
+    ''' <summary>
+    ''' A start that fails, on a box that does not convert or a data path that does not exist, is
+    ''' reported and leaves both buttons ready for the next run.
+    ''' </summary>
+    <Fact>
+    Sub AFailedStartIsReportedAndResets()
+        Dim missing = "<streamingdatapath>" & IO.Path.Combine(TempDir(), "missing") & "</streamingdatapath>"
+        For Each c In {({"<centerfrequency></centerfrequency>"}, "SDRPlayTest.Streaming - "),
+                       ({"<rssscale>x</rssscale>"}, "SDRPlayTest.Streaming - "),
+                       ({missing, "<strdatasinkbox>1</strdatasinkbox>"}, "SDRPlayTest.Streaming - "),
+                       ({"<samplerate>abc</samplerate>"}, "SDRPlay2RSS.Integrate - "),
+                       ({"<rssscale>x</rssscale>"}, "SDRPlay2RSS.Integrate - ")}
+            Dim f = OpenForm(c.Item1)
+            If c.Item2.Contains("Streaming") Then f.StreamingButton.PerformClick() Else f.IntegrateButton.PerformClick()
+            Assert.StartsWith(c.Item2, f.StatusText.Text)
+            Assert.True(f.StreamingButton.Enabled AndAlso f.IntegrateButton.Enabled)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Closing the window during a stream stops it, and its last file is written. A stream that goes on
+    ''' is stopped after 5 s, and the test fails.
+    ''' </summary>
+    <Fact>
+    Sub ClosingTheWindowStopsARun()
+        Dim d = TempDir()
+        Dim f = OpenForm("<streamingdatapath>" & d & "</streamingdatapath>", "<rfbandwidth>0</rfbandwidth>", "<samplerate>" & (0.256).ToString() & "</samplerate>")
+        Dim closedat As Date, t As New Timer With {.Interval = 500}
+        AddHandler t.Tick, Sub()
+                               If closedat = Nothing Then closedat = Now : f.Close()
+                               If (Now - closedat).TotalSeconds > 5 Then t.Stop() : GetType(SDRPlay2RSS).GetField("stopflag", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(f, True)
+                           End Sub
+        t.Start()
+        f.StreamingButton.PerformClick()
+        t.Stop()
+        ' Closing saved ReceiverLast.config here, which the next window would load.
+        IO.File.Delete("ReceiverLast.config")
+        Assert.InRange((Now - closedat).TotalSeconds, 0, 5)
+        Assert.Single(IO.Directory.GetFiles(d, "*.sps"))
     End Sub
 
     <Fact>

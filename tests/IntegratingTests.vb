@@ -64,6 +64,15 @@ Public Class IntegratingTests
     End Sub
 
     <Fact>
+    Sub TheFlatTopWindowIsBuilt()
+        Dim y = Enumerable.Repeat(1.0, 512).ToArray()
+        Call New WindowFunctions(256, WindowFunctions.wfType.FlatTop).mult2(y)
+        ' 1.73 times the coefficients' sum of 1 in the middle, and near 0 at the ends.
+        Assert.InRange(y(256), 1.72, 1.74)
+        Assert.InRange(y(0), -0.01, 0.01)
+    End Sub
+
+    <Fact>
     Sub AShortTapsFileIsRefused()
         Dim d = FormTests.TempDir()
         Dim taps = IO.Path.Combine(d, "LPF00025604.fcf")
@@ -101,6 +110,12 @@ Public Class IntegratingTests
         viewer.Wait()
         Assert.Equal("F 28450000|S 200000|O 0|C 201|", intro)
         Assert.Equal({150, 150, 150, 150, 150}, peaks)
+        ' Each kind of receiver sizes its frames for one or two receivers.
+        For Each c In {(ReceiverType.DPS, 2), (ReceiverType.FSX200, 1), (ReceiverType.SDR14, 1)}
+            Dim server As New RSSServer(SDRPlay.RSSPort, 5, 1000, 10000, 0, c.Item1)
+            server.stopall()
+            Assert.Equal(c.Item2, server.ReceiverCount)
+        Next
     End Sub
 
     <Fact>

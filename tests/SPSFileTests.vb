@@ -46,6 +46,9 @@ Public Class SPSFileTests
 
     <Fact>
     Sub WrittenFileReadsBack()
+        SPSWriter.obs.ObserverBox.Text = "José"
+        SPSWriter.obs.LocationBox.Text = New String("x"c, 45)
+        SPSWriter.obs.ds()
         Dim written = {New Short() {1, 2, 3, 4}, New Short() {5, 6, 7, 8}, New Short() {4095, 0, 9, 10}}
         Dim r = New SPSReader(WriteFile(FormTests.TempDir(), "x.sps", t0, written))
         Assert.Equal(3, r.naxis1)
@@ -55,9 +58,17 @@ Public Class SPSFileTests
         Assert.Equal(1000000.0, r.freqspan)
         Assert.Equal(t0, r.dateobs)
         Assert.Equal(t0.AddHours(1), r.dateend)
-        Assert.Equal("", r.author)
+        ' The header's text fields take one ASCII character a place, cut to their widths.
+        Assert.Equal("Jos?", r.author)
+        Assert.Equal(New String("x"c, 40), r.location)
         Assert.Equal(-4S, r.timezone)
         Assert.Equal(written, Rows(r))
+        ' With no observatory data the station fields stay empty.
+        SPSWriter.obs = Nothing
+        r = New SPSReader(WriteFile(FormTests.TempDir(), "y.sps", t0, written))
+        Assert.Equal(0S, r.timezone)
+        Assert.Equal(written, Rows(r))
+        Assert.Equal("20260301T120000.sps", New SPSWriter(1, 1, False).standardfilename(Date.SpecifyKind(t0, DateTimeKind.Utc)))
     End Sub
 
     <Fact>
@@ -69,11 +80,25 @@ Public Class SPSFileTests
     End Sub
 
     <Fact>
-    Sub SubtractBackgroundTakesTheMeanOfTheFirstRows()
+    Sub SubtractBackgroundTakesTheMeanOfTheRowsAsked()
         Dim m = Merge({New Short() {10, 100}, New Short() {20, 300}}, {New Short() {40, 200}})
-        ' limits(1) = 1 and limits(2) = 0 average rows 0 and 1: 15 and 200.
-        m.subtractbackground({0, 1, 0})
-        Assert.Equal({New Short() {-5, -100}, New Short() {5, 100}, New Short() {25, 0}}, Rows(Exported(m)))
+        ' limits(1) = 2 and limits(2) = 1 average rows 1 and 2: 30 and 250.
+        m.subtractbackground({0, 2, 1})
+        Assert.Equal({New Short() {-20, -150}, New Short() {-10, 50}, New Short() {10, -50}}, Rows(Exported(m)))
+    End Sub
+
+    ''' <summary>
+    ''' The merge's file dialog is cancelled as soon as it shows.
+    ''' </summary>
+    <Fact>
+    Sub CancellingTheMergeDialogIsReported()
+        Dim t As New Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               Dim dialog = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Modal)
+                               If dialog IsNot Nothing Then t.Stop() : dialog.DialogResult = DialogResult.Cancel
+                           End Sub
+        t.Start()
+        Assert.Throws(Of ArgumentException)(Function() New SPSMerge())
     End Sub
 
     <Fact>

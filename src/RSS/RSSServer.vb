@@ -179,25 +179,19 @@ Public Class RSSServer
         End Set
     End Property
     ''' <summary>
-    ''' This gives 2 for FSX12bitSwitching and DualReceiver, and 1 for RTLDongle and SingleReceiver.
+    ''' This gives 2 for DPS, the FSX10bit and FSX12bit types and DualReceiver, and 1 for the others.
     ''' It sets the samples expected per frame.
     ''' </summary>
     ReadOnly Property ReceiverCount() As Integer
         Get
             Select Case rectype
-                Case ReceiverType.DPS
-                Case ReceiverType.FSX10bit
-                Case ReceiverType.FSX12bit
-                Case ReceiverType.FSX12bitSwitching
+                Case ReceiverType.DPS, ReceiverType.FSX10bit, ReceiverType.FSX12bit,
+                     ReceiverType.FSX12bitSwitching
                     Return 2
-                Case ReceiverType.FSX200
-                Case ReceiverType.ICOMTuneMode
-                Case ReceiverType.RadioComPort
-                Case ReceiverType.RTLDongle
+                Case ReceiverType.FSX200, ReceiverType.ICOMTuneMode, ReceiverType.RadioComPort,
+                     ReceiverType.RTLDongle
                     Return 1
-                Case ReceiverType.RTLWideSpectrum
-                Case ReceiverType.SDR14
-                Case ReceiverType.SingleReceiver
+                Case ReceiverType.RTLWideSpectrum, ReceiverType.SDR14, ReceiverType.SingleReceiver
                     Return 1
                 Case ReceiverType.DualReceiver
                     Return 2

@@ -10,8 +10,8 @@ Public Class SPSMerge
     Public Sub New(ParamArray filenames() As String)
         ' When no names are passed, the user picks the files in a dialog.
         If UBound(filenames) < 0 Then
-            Dim o As New OpenFileDialog With {.CheckFileExists = True, .Filter = "RSS files|.sps", .Title = "Load configuration", .Multiselect = True}
-            o.ShowDialog()
+            Dim o As New OpenFileDialog With {.CheckFileExists = True, .Filter = "RSS files|*.sps", .Title = "Load configuration", .Multiselect = True}
+            If o.ShowDialog() <> DialogResult.OK Then Throw New ArgumentException(sprintf("%s.New - no files chosen.", [GetType].Name))
             filenames = o.FileNames
         End If
         Dim reader As SPSReader = Nothing
@@ -28,10 +28,13 @@ Public Class SPSMerge
                     ' loop below reads exactly that file's spectra.
                     writer.naxis1(0) += .naxis1
                 End If
-                Do Until writer.isfull
-                    writer.spectrum = reader.spectrum
-                Loop
-                reader.close()
+                Try
+                    Do Until writer.isfull
+                        writer.spectrum = reader.spectrum
+                    Loop
+                Finally
+                    reader.close()
+                End Try
             End With
         Next
         With writer
@@ -55,13 +58,13 @@ Public Class SPSMerge
 
     Public Sub subtractbackground(limits() As Integer)
         With writer
-            ' The background is the mean of each column over rows 0 to n-1. For limits(1)=9 and
-            ' limits(2)=0, n is 10.
+            ' The background is the mean of each column over rows limits(2) to limits(1). For
+            ' limits(1)=9 and limits(2)=0, n is 10.
             Dim n As Integer = limits(1) - limits(2) + 1
             Dim bg(.naxis2 - 1) As Single
             For x As Integer = 0 To .naxis2 - 1
                 Dim sum As Single = 0
-                For y As Integer = 0 To n - 1
+                For y As Integer = limits(2) To limits(1)
                     sum += .data(y)(x)
                 Next
                 bg(x) = sum

@@ -9,14 +9,14 @@ Public Class SPSWriter
     Inherits RSSBase
 
     Public dateobs, dateend As Date
-    Public observatory As String = Nothing
-    Public location As String = Nothing
+    Public observatory As String = ""
+    Public location As String = ""
     Public latitude As Double = 0R
     Public longitude As Double = 0R
     Public elevation As Double = 0R
     Public timezone As Int16 = 0
     Public observer As String = Nothing
-    Public author As String = Nothing
+    Public author As String = ""
     Public receivercount As Integer = 1
     Public naxis2 As Int16 'number of frequency channels (frames/subintegrations in astronomy parlance) for the orbiter
     Public freqcent As Double, freqspan As Double '- center frequency and frequency span
@@ -74,13 +74,14 @@ Public Class SPSWriter
             usfn = My.Computer.FileSystem.CombinePath(path, filename)
         End If
         fid = New IO.FileStream(usfn, IO.FileMode.Create)
-        binWriter = New IO.BinaryWriter(fid)
+        ' The header's text fields have fixed widths, so each character is written as one ASCII byte.
+        binWriter = New IO.BinaryWriter(fid, System.Text.Encoding.ASCII)
     End Sub
     Public Function standardfilename()
         Return Date.UtcNow.ToString(fileformat) & ext
     End Function
     Public Function standardfilename(t As Date, Optional path As String = Nothing)
-        Dim u As String = Date.FromFileTimeUtc(t.Ticks).ToString(fileformat) & ext
+        Dim u As String = t.ToUniversalTime().ToString(fileformat) & ext
         If Not String.IsNullOrEmpty(path) Then u = My.Computer.FileSystem.CombinePath(path, u)
         Return u
     End Function
@@ -88,17 +89,18 @@ Public Class SPSWriter
         ' In linear mode, a partly filled buffer is cut down to the spectra actually written, so
         ' the SWEEPS tag matches the data that follows.
         If Not circular AndAlso currentspectrum < naxis1 Then naxis1(0) = currentspectrum
-        ' obs must be set before writing; its station fields replace any set directly on this
-        ' instance.
-        With obs
-            observatory = .data.q
-            observer = .data.observer
-            author = .data.observer
-            timezone = .data.timezone
-            latitude = .data.latitude
-            longitude = .data.longitude
-            location = .data.location
-        End With
+        ' When obs is set, its station fields replace any set directly on this instance.
+        If obs IsNot Nothing Then
+            With obs
+                observatory = .data.q
+                observer = .data.observer
+                author = .data.observer
+                timezone = .data.timezone
+                latitude = .data.latitude
+                longitude = .data.longitude
+                location = .data.location
+            End With
+        End If
         With binWriter
             ' The ten characters "0000202020" come from the same 2, 2, 20 as the version
             ' constants. SPSReader reads exactly ten characters here.
@@ -114,11 +116,11 @@ Public Class SPSWriter
             binWriter.Write(0R)
             binWriter.Write(timezone)
             binWriter.Write("0000000000".ToCharArray) 'reserved for future use
-            ' PadRight never shortens, so author and observatory must be at most 20 characters and
-            ' location at most 40, or every later field shifts.
-            binWriter.Write(author.PadRight(20).ToCharArray)
-            binWriter.Write(observatory.PadRight(20).ToCharArray)
-            binWriter.Write(location.PadRight(40).ToCharArray)
+            ' Author and observatory take 20 characters and location 40, padded or cut to fit, so
+            ' every later field stays in place.
+            binWriter.Write(author.PadRight(20).ToCharArray, 0, 20)
+            binWriter.Write(observatory.PadRight(20).ToCharArray, 0, 20)
+            binWriter.Write(location.PadRight(40).ToCharArray, 0, 40)
             binWriter.Write(naxis2)
         End With
         Dim hst(7) As String
@@ -165,9 +167,12 @@ Public Class SPSWriter
     End Sub
     Public Sub export(Optional filename As String = Nothing, Optional path As String = Nothing)
         OpenFile(filename, path)
-        WriteHeader()
-        WriteData()
-        close()
+        Try
+            WriteHeader()
+            WriteData()
+        Finally
+            close()
+        End Try
     End Sub
     ''' <summary>
     ''' An empty data array returns Int16.MaxValue.
