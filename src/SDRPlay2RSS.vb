@@ -236,46 +236,42 @@ Public Class SDRPlay2RSS
                 If (rfbw / kHz > sr / MHz) Then
                     StatusText.Text = sprintf("%s.Integrate - rf passband (%4.2f MHz) > sample rate (%4.2f MHz)", Me.GetType.Name, rfbw / kHz, sr / MHz)
                 Else
+                    'configure circular buffer controls
+                    device = New SDRPlay(cf, rfbw, sr, framesize, AddressOf statustextcallback)
+                    device.GainReduction = gr
+                    device.Offset = offset
+                    device.RSSScale = RSSScaleBox.Text
+                    device.TrigThreshold = triggerthreshold
+                    device.backgroundaveragecount = backgroundaveragecount
+                    ' This is the circular buffer length in I/Q frames. For 10 s at 12 MHz with
+                    ' 256-sample frames it gives 468,750.
+                    device.StreamingDuration = CLng(Integraterecordtime * device.SampleRate / framesize) 'duration in I/Q frames
+                    device.LogScale = LogScaleMenuItem.Checked
+                    device.winflag = WindowFunctionMenuItem.Checked
+                    device.statuscallback = AddressOf statustextcallback
+
+                    bgcolor = IntegrateButton.BackColor
+                    IntegrateButton.BackColor = Color.Yellow
+                    Select Case IntDataSinkBox.SelectedIndex
+                        Case 0
+                            sinktype = DataSinkType.RSS
+                        Case 1
+                            sinktype = DataSinkType.SPS
+                        Case 2
+                            sinktype = DataSinkType.File
+                    End Select
+
                     Try
-                        'configure circular buffer controls
-                        device = New SDRPlay(cf, rfbw, sr, framesize, AddressOf statustextcallback)
-                        device.GainReduction = gr
-                        device.Offset = offset
-                        device.RSSScale = RSSScaleBox.Text
-                        device.TrigThreshold = triggerthreshold
-                        device.backgroundaveragecount = backgroundaveragecount
-                        ' This is the circular buffer length in I/Q frames. For 10 s at 12 MHz with
-                        ' 256-sample frames it gives 468,750.
-                        device.StreamingDuration = CLng(Integraterecordtime * device.SampleRate / framesize) 'duration in I/Q frames
-                        device.LogScale = LogScaleMenuItem.Checked
                         device.winflag = WindowFunctionMenuItem.Checked
-                        device.statuscallback = AddressOf statustextcallback
-
-                        bgcolor = IntegrateButton.BackColor
-                        IntegrateButton.BackColor = Color.Yellow
-                        Select Case IntDataSinkBox.SelectedIndex
-                            Case 0
-                                sinktype = DataSinkType.RSS
-                            Case 1
-                                sinktype = DataSinkType.SPS
-                            Case 2
-                                sinktype = DataSinkType.File
-                        End Select
-
-                        Try
-                            device.winflag = WindowFunctionMenuItem.Checked
-                            device.Integrating(IntTimeBox.Text, f1, f2, stopflag, pfb, bgs, Integraterecordtime, sinktype, IntegrateDataPath, FilterTapsPath)
-                            StatusText.Text = "Done."
-                        Catch ex As Exception
-                            StatusText.Text = Me.GetType.Name + ".Integrate - " & ex.Message
-                        End Try
-
-                        offset = device.Offset
-                        gr = device.GainReduction
-                        device = Nothing
-                    Catch ex As ArgumentException
+                        device.Integrating(IntTimeBox.Text, f1, f2, stopflag, pfb, bgs, Integraterecordtime, sinktype, IntegrateDataPath, FilterTapsPath)
+                        StatusText.Text = "Done."
+                    Catch ex As Exception
                         StatusText.Text = Me.GetType.Name + ".Integrate - " & ex.Message
                     End Try
+
+                    offset = device.Offset
+                    gr = device.GainReduction
+                    device = Nothing
                 End If
             Catch ex As Exception
                 StatusText.Text = Me.GetType.Name + ".Integrate - " & ex.Message
