@@ -5,7 +5,7 @@ Public Class ObservatoryData
 
     Public Structure observatory
         Dim observer As String
-        Dim q As String
+        Dim observatory As String
         Dim location As String
         Dim latitude As Double
         Dim longitude As Double
@@ -26,7 +26,7 @@ Public Class ObservatoryData
         End If
         ' data starts as the designer defaults, such as a time zone of -4, and keeps them when the
         ' last file is missing or unreadable, as any failure is swallowed.
-        ds()
+        updatedata()
         Try
             filelast = loadconfig(lastpath)
         Catch
@@ -71,7 +71,7 @@ Public Class ObservatoryData
             Catch
             End Try
             ' Refreshes data so it matches the values just loaded rather than the previous file.
-            ds()
+            updatedata()
             Me.Text = sprintf("%s - %s", Me.Name, My.Computer.FileSystem.GetName(filename))
             Return filename
         End If
@@ -127,7 +127,7 @@ Public Class ObservatoryData
 
 
     Private Sub ExitToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles ExitToolStripMenuItem1.Click
-        ds()
+        updatedata()
         Me.Visible = False
     End Sub
 
@@ -136,7 +136,7 @@ Public Class ObservatoryData
     ''' (say a latitude of "abc") keeps that field's previous value and does not stop the remaining
     ''' fields. CDbl and CInt follow the current culture's number format.
     ''' </summary>
-    Sub ds()
+    Sub updatedata()
         Try
             data.latitude = CDbl(LatitudeBox.Text)
         Catch
@@ -154,7 +154,7 @@ Public Class ObservatoryData
         Catch
         End Try
         Try
-            data.q = ObservatoryBox.Text
+            data.observatory = ObservatoryBox.Text
         Catch
         End Try
         Try
@@ -164,7 +164,7 @@ Public Class ObservatoryData
     End Sub
 
     Private Sub ObservatoryData_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
-        ds()
+        updatedata()
         Dim lastpath = "ObservatoryLast.obs"
         If Not String.IsNullOrEmpty(path) Then
           lastpath = My.Computer.FileSystem.CombinePath(path,lastpath)
@@ -182,7 +182,7 @@ Public Class ObservatoryData
 
     Private Sub ObservatoryData_VisibleChanged(sender As Object, e As EventArgs) Handles Me.VisibleChanged
         If (Not Visible) Then
-          ds()
+          updatedata()
         End If
     End Sub
 End Class

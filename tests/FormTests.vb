@@ -87,7 +87,7 @@ Public Class FormTests
 
         Dim b As New ObservatoryData(d)
         Assert.Equal("Observer", b.data.observer)
-        Assert.Equal("Station", b.data.q)
+        Assert.Equal("Station", b.data.observatory)
         Assert.Equal("Montréal", b.data.location)
         Assert.Equal(45.5, b.data.latitude)
         Assert.Equal(-75.25, b.data.longitude)

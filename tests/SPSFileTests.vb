@@ -48,7 +48,7 @@ Public Class SPSFileTests
     Sub WrittenFileReadsBack()
         SPSWriter.obs.ObserverBox.Text = "José"
         SPSWriter.obs.LocationBox.Text = New String("x"c, 45)
-        SPSWriter.obs.ds()
+        SPSWriter.obs.updatedata()
         Dim written = {New Short() {1, 2, 3, 4}, New Short() {5, 6, 7, 8}, New Short() {4095, 0, 9, 10}}
         Dim r = New SPSReader(WriteFile(FormTests.TempDir(), "x.sps", t0, written))
         Assert.Equal(3, r.naxis1)

@@ -57,7 +57,7 @@ Public Class SPSWriter
         If Not obs Is Nothing Then
             With obs
                 Me.observer = .data.observer
-                observatory = .data.q
+                observatory = .data.observatory
                 Me.location = .data.location
                 Me.latitude = .data.latitude
                 Me.longitude = .data.longitude
@@ -92,7 +92,7 @@ Public Class SPSWriter
         ' When obs is set, its station fields replace any set directly on this instance.
         If obs IsNot Nothing Then
             With obs
-                observatory = .data.q
+                observatory = .data.observatory
                 observer = .data.observer
                 author = .data.observer
                 timezone = .data.timezone
