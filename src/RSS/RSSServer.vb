@@ -37,7 +37,7 @@ Public Class RSSServer
         If Pending() Then
             t.Stop()
             clientConnected.Reset()
-            BeginAcceptSocket(AddressOf BASHandler, Me)
+            BeginAcceptSocket(AddressOf AcceptSocketHandler, Me)
             clientConnected.WaitOne()
         End If
     End Sub
@@ -46,13 +46,12 @@ Public Class RSSServer
             Return t.Enabled
         End Get
     End Property
-    Sub BASHandler(u As IAsyncResult)
+    Sub AcceptSocketHandler(u As IAsyncResult)
         Dim listener As TcpListener = u.AsyncState
         clientSocket = listener.EndAcceptSocket(u)
         clientSocket.Blocking = False
         printf("Client connected completed")
         clientConnected.Set()
-        Dim M As Byte() = IntroByte()
         ' The introduction text is sent once, before any frames. With df=1000, fCount=5 and
         ' fCent=10000, the result is "F 10000|S 4000|O 0|C 5|".
         clientSocket.Send(IntroByte())
@@ -162,12 +161,12 @@ Public Class RSSServer
     End Property
     Public ReadOnly Property freq1() As Double
         Get
-            Return (chan1var) * df
+            Return chan1var * df
         End Get
     End Property
     Public ReadOnly Property freq2() As Double
         Get
-            Return (chan2var) * df
+            Return chan2var * df
         End Get
     End Property
     Property FreqOffset As Double

@@ -15,8 +15,8 @@ Public Class SPSMerge
             filenames = o.FileNames
         End If
         Dim reader As SPSReader = Nothing
-        For Each i As String In filenames
-            reader = New SPSReader(i)
+        For Each filename As String In filenames
+            reader = New SPSReader(filename)
             With reader
                 If writer Is Nothing Then
                     ' Only the first file creates the writer, so its width and start time apply to
@@ -75,7 +75,6 @@ Public Class SPSMerge
                 bg2(x) = bg(x) * invn
             Next
             For y As Integer = 0 To .naxis1(0) - 1
-                Dim sum As Single = 0
                 Dim row() As Short = .data(y)
                 For x As Integer = 0 To .naxis2 - 1
                     ' The subtraction is done in Integer and clamped to the Short range, so -30000

@@ -24,27 +24,26 @@ Public Class SPSReader
     Public Sub New(filename As String)
         fid = New IO.FileStream(filename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
         binReader = New IO.BinaryReader(fid)
-        Dim fidr = binReader
-        Dim ds As String = New String(fidr.ReadChars(10))
+        Dim ds As String = New String(binReader.ReadChars(10))
         ' Days since 1900-01-01, as RSSDate writes them.
-        dateobs = New Date(1900, 1, 1).AddDays(fidr.ReadDouble)
-        dateend = New Date(1900, 1, 1).AddDays(fidr.ReadDouble)
-        latitude = fidr.ReadDouble
-        longitude = fidr.ReadDouble
-        Dim elev As Double = fidr.ReadDouble
-        fidr.ReadDouble()
-        timezone = fidr.ReadInt16
-        Dim st As String = New String(fidr.ReadChars(10))
-        author = New String(fidr.ReadChars(20)) : author = author.Trim
-        observatory = New String(fidr.ReadChars(20)) : observatory = observatory.Trim
-        location = New String(fidr.ReadChars(40)) : location = location.Trim
-        naxis1 = fidr.ReadInt16
-        Dim HO As Integer = fidr.ReadInt32()
-        Dim HP As String = System.Text.Encoding.ASCII.GetString(fidr.ReadBytes(HO))
+        dateobs = New Date(1900, 1, 1).AddDays(binReader.ReadDouble)
+        dateend = New Date(1900, 1, 1).AddDays(binReader.ReadDouble)
+        latitude = binReader.ReadDouble
+        longitude = binReader.ReadDouble
+        Dim elev As Double = binReader.ReadDouble
+        binReader.ReadDouble()
+        timezone = binReader.ReadInt16
+        Dim st As String = New String(binReader.ReadChars(10))
+        author = New String(binReader.ReadChars(20)) : author = author.Trim
+        observatory = New String(binReader.ReadChars(20)) : observatory = observatory.Trim
+        location = New String(binReader.ReadChars(40)) : location = location.Trim
+        naxis1 = binReader.ReadInt16
+        Dim headerlength As Integer = binReader.ReadInt32()
+        Dim header As String = System.Text.Encoding.ASCII.GetString(binReader.ReadBytes(headerlength))
         ' This drops the leading "*[[*" and the trailing "*]]*" with its separator.
-        HP = HP.Substring(4, HP.Length - 9)
+        header = header.Substring(4, header.Length - 9)
         ' ASCII decoding turns each 0xFF separator into '?', so both are split on.
-        Dim p() = HP.Split({Chr(&HFF), "?"c})
+        Dim p() = header.Split({Chr(ff), "?"c})
         ' Substring offsets equal the tag name lengths: SWEEPS 6, LOWF 4, HIF 3, STEPS 5, RCVR 4,
         ' COLORRES 8.
         naxis1 = CInt(p(0).Substring(6))

@@ -102,9 +102,9 @@ Public Class SPSWriter
             End With
         End If
         With binWriter
-            ' The ten characters "0000202020" come from the same 2, 2, 20 as the version
-            ' constants. SPSReader reads exactly ten characters here.
-            .Write(sprintf("%05d%02d%03d", 2, 2, 20).ToCharArray)
+            ' The ten characters "0000202020" come from the version constants. SPSReader reads
+            ' exactly ten characters here.
+            .Write(sprintf("%05d%02d%03d", majorversion, minorversion, minorminorversion).ToCharArray)
             ' The fixed fields and their widths must stay in step with SPSReader. These are ten
             ' chars, six 8-byte doubles, an Int16, ten chars, then 20, 20 and 40 chars and an
             ' Int16. A default dateobs or dateend records the time of writing.
@@ -136,9 +136,8 @@ Public Class SPSWriter
         hst(7) = sprintf("*]]*")
         Dim headerlength = 0
         For j = 0 To hst.Length - 1 : headerlength += hst(j).Length : Next
-        ' The length prefix counts every tag plus the one 0xFF byte written after each of the
-        ' eight tags.
-        binWriter.Write(headerlength + 8)
+        ' The length prefix counts every tag plus the one 0xFF byte written after each tag.
+        binWriter.Write(headerlength + hst.Length)
         For j = 0 To hst.Length - 1
             binWriter.Write(hst(j).ToCharArray)
             binWriter.Write(ff)
