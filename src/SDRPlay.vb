@@ -165,7 +165,6 @@ Public Class SDRPlay
         N = framesize
         ' Twice the frame size, so 1024 gives 2048.
         N2 = N << 1
-        SampleRate = samplerateval
         ' Frequencies are held in Hz and divided by MHz for the API, so 1420400000 Hz becomes
         ' 1420.4. This first Init only checks that the device opens.
         r = mir_sdr_Init(GainReduction, SampleRate / MHz, frequency / MHz, bw, ifBW, samplesperpacket)
