@@ -547,7 +547,7 @@ Public Class SDRPlay2RSS
             configstring += XMLEnclose(RecordRangeBox.Text, "recordrange") + vbCrLf
 
             'append poly-phase filter bank flag
-            configstring += XMLEnclose((PolyphaseFilterBankToolStripMenuItem.Checked).ToString, "filterbank") + vbCrLf
+            configstring += XMLEnclose(PolyphaseFilterBankToolStripMenuItem.Checked.ToString, "filterbank") + vbCrLf
 
             'append offset
             configstring += XMLEnclose(offset.ToString, "offset") + vbCrLf
@@ -705,7 +705,7 @@ Public Class SDRPlay2RSS
 
     Private Sub RSSScaleBox_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles RSSScaleBox.KeyPress
         'if press return then update RSS scale factor
-        If (e.KeyChar = Chr(&HD) AndAlso Not device Is Nothing) Then
+        If (e.KeyChar = ControlChars.Cr AndAlso Not device Is Nothing) Then
             device.RSSScale = RSSScaleBox.Text
         End If
     End Sub
@@ -853,7 +853,7 @@ Public Class SDRPlay2RSS
         RecordRangeBox.Text = sprintf("%5.3f", w)
     End Sub
 
-    Private Sub IntegrateDataPathMenuItem_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles IntegrateDataPathMenuItem.Click
+    Private Sub IntegrateDataPathMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles IntegrateDataPathMenuItem.Click
         Dim h As New FolderBrowserDialog
 
         'set current integrate path
@@ -888,13 +888,13 @@ Public Class SDRPlay2RSS
     Private Sub LogScaleMenuItem_Click(sender As Object, e As EventArgs) Handles LogScaleMenuItem.Click
         LogScaleMenuItem.Checked = Not LogScaleMenuItem.Checked
         StreamLogScaleMenuItem.Checked = LogScaleMenuItem.Checked
-        If ((device IsNot Nothing)) Then device.LogScale = LogScaleMenuItem.Checked
+        If device IsNot Nothing Then device.LogScale = LogScaleMenuItem.Checked
     End Sub
 
     Private Sub StreamLogScaleMenuItem_Click(sender As Object, e As EventArgs) Handles StreamLogScaleMenuItem.Click
         StreamLogScaleMenuItem.Checked = Not StreamLogScaleMenuItem.Checked
         LogScaleMenuItem.Checked = StreamLogScaleMenuItem.Checked
-        If ((device IsNot Nothing)) Then device.LogScale = StreamLogScaleMenuItem.Checked
+        If device IsNot Nothing Then device.LogScale = StreamLogScaleMenuItem.Checked
     End Sub
 
     Private Sub WindowFunctionMenuItem_Click(sender As Object, e As EventArgs) Handles WindowFunctionMenuItem.Click
@@ -932,8 +932,7 @@ Public Class SDRPlay2RSS
         'been passed to it by the main form to display the status message.  See
         'MultiThreading Using Delegates for the protocls on this.
         If Me.InvokeRequired Then 'true if statustextcallback and the main form are executing on different threads. True in this case.
-            Dim d As New changecontroltextdelegate(AddressOf statustextcallback)
-            Me.Invoke(d, s)
+            Me.Invoke(New changecontroltextdelegate(AddressOf statustextcallback), s)
         Else 'this conditional structure would be used if statustextcallback were called from the main thread
             StatusText.Text = s
         End If
