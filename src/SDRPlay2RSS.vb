@@ -638,10 +638,6 @@ Public Class SDRPlay2RSS
     Private Sub ExitToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExitToolStripMenuItem.Click
         'close the form, asking a running acquisition to stop
         If device IsNot Nothing Then stopflag = True
-        While (device IsNot Nothing AndAlso Not stopflag)
-            Threading.Thread.Sleep(100)
-            Application.DoEvents()
-        End While
         Me.Close()
     End Sub
 
